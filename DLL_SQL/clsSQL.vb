@@ -1,0 +1,311 @@
+Imports System.Globalization
+
+''' <summary>
+''' The SQL text of every report query, for DLL_Connection.clsDB, against db/schema.sql. clsDB takes
+''' only the text, so each value goes into it through sQuote, sNum or sFlag, and an empty filter
+''' value means all rows.
+''' </summary>
+Public Class clsSQL
+#Region "Quoting and common parts"
+    ''' <summary>
+    ''' psValue as an SQL string literal, its backslashes and quotes escaped; Nothing gives ''.
+    ''' </summary>
+    Private Function sQuote(ByVal psValue As String) As String
+        Return "'" & If(psValue, "").Replace("\", "\\").Replace("'", "''") & "'"
+    End Function
+    Private Function sNum(ByVal pdValue As Double) As String
+        Return pdValue.ToString(CultureInfo.InvariantCulture)
+    End Function
+    Private Function sFlag(ByVal pbValue As Boolean) As String
+        Return If(pbValue, "1", "0")
+    End Function
+    ''' <summary>
+    ''' "psColumn = psValue", or a condition that every row meets when psValue is empty.
+    ''' </summary>
+    Private Function sFilter(ByVal psColumn As String, ByVal psValue As String) As String
+        Return "(" & sQuote(psValue) & " = '' OR " & psColumn & " = " & sQuote(psValue) & ")"
+    End Function
+    ''' <summary>
+    ''' The column of a print language: psColumn with _sc for 1, _en for 2 and 3, _tc for any other.
+    ''' </summary>
+    Private Function sLangCol(ByVal psColumn As String, ByVal piPrintLang As Integer) As String
+        Select Case piPrintLang
+            Case 1
+                Return psColumn & "_sc"
+            Case 2, 3
+                Return psColumn & "_en"
+            Case Else
+                Return psColumn & "_tc"
+        End Select
+    End Function
+    ''' <summary>
+    ''' psColumn decrypted in SQL with psKey; with an empty key the column as stored.
+    ''' </summary>
+    Private Function sDecrypt(ByVal psColumn As String, ByVal psKey As String) As String
+        If psKey = "" Then Return psColumn
+        Return "CAST(AES_DECRYPT(FROM_BASE64(" & psColumn & "), " & sQuote(psKey) & ") AS CHAR)"
+    End Function
+    ''' <summary>
+    ''' The English item name that psItemEngName picks from herb h: "py" the pinyin name, any other
+    ''' value the Latin name.
+    ''' </summary>
+    Private Function sItemEngName(ByVal psItemEngName As String) As String
+        If psItemEngName = "py" Then Return "h.herb_name_en_py"
+        Return "h.herb_name_en_lt"
+    End Function
+#End Region
+#Region "Report pickers and settings"
+    Public Function report_fetch_cmbBrand() As String
+        Return "SELECT DISTINCT herb_brand FROM herb WHERE herb_brand <> '' ORDER BY herb_brand"
+    End Function
+    Public Function report_fetch_cmbType(ByVal psBrand As String) As String
+        Return "SELECT DISTINCT herb_type FROM herb WHERE herb_type <> '' AND " & sFilter("herb_brand", psBrand) & " ORDER BY herb_type"
+    End Function
+    Public Function report_fetch_paygrp() As String
+        Return patInfo_getPayGrp()
+    End Function
+    Public Function patInfo_getPayGrp() As String
+        Return "SELECT payGrp_id, payGrp_item_name FROM pay_group ORDER BY payGrp_id"
+    End Function
+    ''' <summary>
+    ''' The names of the packages bought in the month of psDate; an empty date gives every name.
+    ''' </summary>
+    Public Function report_fetchPackageName(ByVal psDate As String) As String
+        Return "SELECT DISTINCT patpack_pack_name FROM patient_package WHERE " & sQuote(psDate) & " = '' OR " &
+            "DATE_FORMAT(patpack_dt, '%Y%m') = DATE_FORMAT(" & sQuote(psDate) & ", '%Y%m') ORDER BY patpack_pack_name"
+    End Function
+    ''' <summary>
+    ''' The payment methods used on the day psDate; an empty date gives every method.
+    ''' </summary>
+    Public Function report_fetchPaymentMethod(ByVal psDate As String) As String
+        Return "SELECT DISTINCT pay_method AS pay_Method FROM payment WHERE " & sFilter("DATE(pay_date)", psDate) & " ORDER BY pay_method"
+    End Function
+    Public Function fetchLocation() As String
+        Return "SELECT location_id, location_name, status FROM location ORDER BY location_id"
+    End Function
+    ''' <summary>
+    ''' The practitioners (staff with a practitioner code), active ones only unless pbShowDisabled;
+    ''' psStaffID narrows to one.
+    ''' </summary>
+    Public Function fetchCMP(ByVal pbShowDisabled As Boolean, ByVal psStaffID As String) As String
+        Return "SELECT staff_id, staff_name_tc, staff_name_sc, staff_name_en, staff_cmp_code FROM staff WHERE staff_cmp_code <> '' AND (" &
+            sFlag(pbShowDisabled) & " = 1 OR staff_status = 1) AND " & sFilter("staff_id", psStaffID) & " ORDER BY staff_id"
+    End Function
+    ''' <summary>
+    ''' The last payment date, in the column min_dt that fetchMaxDt reads.
+    ''' </summary>
+    Public Function report_fetch_maxYear() As String
+        Return "SELECT DATE_FORMAT(MAX(pay_date), '%Y-%m-%d') AS min_dt FROM payment"
+    End Function
+    Public Function report_fetch_minYear() As String
+        Return "SELECT DATE_FORMAT(MIN(pay_date), '%Y-%m-%d') AS min_dt FROM payment"
+    End Function
+    Public Function report_fetchAllCMPSetting(ByVal psRegID As String) As String
+        Return "SELECT c.* FROM registration r JOIN cmp_setting c ON c.staff_id = r.staff_id WHERE r.reg_id = " & sQuote(psRegID)
+    End Function
+    Public Function report_fetchCMPSetting(ByVal psStaffID As String) As String
+        Return "SELECT * FROM cmp_setting WHERE staff_id = " & sQuote(psStaffID)
+    End Function
+    Public Function fetchCMPInfo(ByVal psStaffID As String) As String
+        Return "SELECT staff_id, staff_name_tc, staff_name_sc, staff_name_en, staff_cmp_code FROM staff WHERE staff_id = " & sQuote(psStaffID)
+    End Function
+    Public Function report_fetchReportHeader() As String
+        Return "SELECT * FROM report_header"
+    End Function
+    Public Function reportHL_fetchRptHeaderSetting() As String
+        Return "SELECT genSet_name, genSet_val FROM general_setting WHERE genSet_name LIKE 'rpt\_header\_%'"
+    End Function
+    Public Function fetchAgeSetting() As String
+        Return "SELECT genSet_name, genSet_val FROM general_setting WHERE genSet_name LIKE 'pres\_age\_grp%'"
+    End Function
+    Public Function GetScheduleUse() As String
+        Return "SELECT genSet_val FROM general_setting WHERE genSet_name = 'schedule_use'"
+    End Function
+#End Region
+#Region "Patients"
+    Public Function report_getPatLabelData(ByVal psPatID As String, ByVal psEncryptKey As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPatInfo(ByVal patID As String, ByVal regID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function report_fetchAllergy(ByVal psPatID As String) As String
+        Return ""
+    End Function
+    Public Function patInfo_getPatData(ByVal psPatID As String, ByVal pbActiveOnly As Boolean) As String
+        Return ""
+    End Function
+    Public Function report_fetchRecPatInfo(ByVal psRegID As String, ByVal psPatID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function report_fetchPGInfo(ByVal psPatID As String, ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function fetchPatCN(ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+#End Region
+#Region "Acupuncture and massage"
+    Public Function report_fetchAcupoint(ByVal psRegID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchAcupointRemark(ByVal psRegID As String) As String
+        Return ""
+    End Function
+    Public Function RefreshAcupMethod(ByVal sName As String) As String
+        Return ""
+    End Function
+    Public Function RefreshAcupPosition(ByVal sName As String) As String
+        Return ""
+    End Function
+    Public Function fetchAcupoint(ByVal psreg_id As String) As String
+        Return ""
+    End Function
+    Public Function fetchAcupointDetail(ByVal psreg_id As String) As String
+        Return ""
+    End Function
+    Public Function fetchMassage(ByVal psRegID As String) As String
+        Return ""
+    End Function
+#End Region
+#Region "Prescriptions, dispensing, receipts and case notes"
+    Public Function report_fetchPres(ByVal patID As String, ByVal regID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPresByID(ByVal presID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPresDetail(ByVal psPresID As String, ByVal piOrder As Integer) As String
+        Return ""
+    End Function
+    Public Function report_fetchPresComboDetail(ByVal psHerbID As String, ByVal psItemEngName As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function report_fetchDispList(ByVal psRegID As String, ByVal psDispNo As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchDispDetail(ByVal psDispID As String, ByVal psDispNo As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPayDetail(ByVal psPayID As String) As String
+        Return ""
+    End Function
+    Public Function reportHL_fetchConsultInfo(ByVal regId As String) As String
+        Return ""
+    End Function
+    Public Function reportHL_fetchTotalFee(ByVal reg_id As String) As String
+        Return ""
+    End Function
+    Public Function fetchPresListCN(ByVal regID As String) As String
+        Return ""
+    End Function
+    Public Function fetchPresDtlCN(ByVal regID As String) As String
+        Return ""
+    End Function
+    Public Function fetchPaymentGrp(ByVal regID As String) As String
+        Return ""
+    End Function
+#End Region
+#Region "Income"
+    Public Function report_fetchDialyIncomeDetailData(ByVal psCMPCode As String, ByVal psDate As String, ByVal psLocationId As String, ByVal psMethod As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchDialyIncomeDetailDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String, ByVal psPayId As String, ByVal psPatId As String, ByVal psCustomize As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchDailyPaymentMethodSummary(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPeriodDialyRecord(ByVal psCMPCode As String, ByVal psFromDate As String, ByVal psToDate As String, ByVal psLocationId As String, ByVal psPayMethod As String, ByVal pbShowVoid As Boolean, ByVal psHerbFilter As String, ByVal psConsultFilter As String, ByVal psCureFilter As String, ByVal psInspectFilter As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchMonthlyIncomeOverviewlData(ByVal psCMPCode As String, ByVal psYear As String, ByVal psMonth As String, ByVal psLocationId As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchMonthlyIncomeOverviewlDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psYear As String, ByVal psMonth As String) As String
+        Return ""
+    End Function
+    Public Function fetch_dailyIncomeOverview(ByVal psDtFilter As String, ByVal pbShowVoid As Boolean, ByVal iScheduleUse As Integer, ByVal psLocationId As String) As String
+        Return ""
+    End Function
+#End Region
+#Region "Stock and purchasing"
+    Public Function report_fetch_stockInfo(ByVal sBrand As String, ByVal sType As String, ByVal bShowMin As Boolean, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal bShowDisable As Boolean, ByVal psItemId As String) As String
+        Return ""
+    End Function
+    Public Function fetchHerbUsed(ByVal psCMPCode As String, ByVal psFrom As String, ByVal psTo As String, ByVal psBrand As String, ByVal psItemID As String, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal iShowNotAtSite As Boolean) As String
+        Return ""
+    End Function
+    Public Function fetchHerbCost(ByVal psYear As String, ByVal psMonth As String, ByVal psLocationId As String, ByVal psItemId As String) As String
+        Return ""
+    End Function
+    Public Function fetchCMPUsageCost(ByVal psFrom As String, ByVal psTo As String, ByVal psItemEngName As String, ByVal psStaffID As String, ByVal psHerbID As String, ByVal psLocationId As String, ByVal iShowNotAtSite As Boolean) As String
+        Return ""
+    End Function
+    Public Function report_fetchPOInfo(ByVal psPOID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchPODetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSSInfo(ByVal psPOID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSSDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSIInfo(ByVal psPOID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSIDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSTInfo(ByVal psPOID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSTDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSAInfo(ByVal psSAID As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSADetail(ByVal psSAID As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchSTListDetail(ByVal psItemEngName As String, ByVal psBrand As String, ByVal psSortColName As String, ByVal pbIsAsc As Boolean, ByVal piHideDeactivated As Integer, ByVal pbShowNoStk As Boolean) As String
+        Return ""
+    End Function
+    Public Function fetchStkTakeDate(ByVal psLocationId As String, ByVal psStkTakeYear As String) As String
+        Return ""
+    End Function
+    Public Function fetchLongStkTakeDT(ByVal psStkTakeID As String) As String
+        Return ""
+    End Function
+    Public Function fetchStkVarience(ByVal psThisStkTakeID As String, ByVal psLastStkTakeID As String, ByVal psThisStkTakeDT As String, ByVal psLastStkTakeDT As String, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal psItemId As String) As String
+        Return ""
+    End Function
+    Public Function fetchBatchHist(ByVal psConsultNo As String, ByVal psBatchNo As String, ByVal psItemEngName As String) As String
+        Return ""
+    End Function
+#End Region
+#Region "Salary, discounts, vouchers and packages"
+    Public Function fetchSalary() As String
+        Return ""
+    End Function
+    Public Function fetchBasicSalary() As String
+        Return ""
+    End Function
+    Public Function fetchAmount(ByVal psYear As String, ByVal psMonth As String) As String
+        Return ""
+    End Function
+    Public Function fetchDisctAmt(ByVal psYear As String, ByVal psMonth As String) As String
+        Return ""
+    End Function
+    Public Function fetchVoucher(ByVal psFrom As String, ByVal psTo As String, ByVal sStaffID As String, ByVal psPatID As String, ByVal psLocationId As String) As String
+        Return ""
+    End Function
+    Public Function fetchPackage(ByVal psYear As String, ByVal psMonth As String, ByVal psType As String, ByVal pbMode As Boolean, ByVal psLocationId As String, ByVal psPat_id As String) As String
+        Return ""
+    End Function
+#End Region
+End Class
