@@ -135,15 +135,6 @@ Public Class clsSQL
     Public Function patInfo_getPatData(ByVal psPatID As String, ByVal pbActiveOnly As Boolean) As String
         Return ""
     End Function
-    Public Function report_fetchRecPatInfo(ByVal psRegID As String, ByVal psPatID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
-        Return ""
-    End Function
-    Public Function report_fetchPGInfo(ByVal psPatID As String, ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
-        Return ""
-    End Function
-    Public Function fetchPatCN(ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
-        Return ""
-    End Function
 #End Region
 #Region "Acupuncture and massage"
     Public Function report_fetchAcupoint(ByVal psRegID As String) As String
@@ -194,6 +185,15 @@ Public Class clsSQL
         Return ""
     End Function
     Public Function reportHL_fetchTotalFee(ByVal reg_id As String) As String
+        Return ""
+    End Function
+    Public Function report_fetchRecPatInfo(ByVal psRegID As String, ByVal psPatID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function report_fetchPGInfo(ByVal psPatID As String, ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
+        Return ""
+    End Function
+    Public Function fetchPatCN(ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
         Return ""
     End Function
     Public Function fetchPresListCN(ByVal regID As String) As String
