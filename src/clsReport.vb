@@ -162,7 +162,7 @@ Public Class clsReport
         Try
             Dim ms As MemoryStream = New System.IO.MemoryStream
             Dim sPath As String = Application.StartupPath
-            Dim image1 As Image = Bitmap.FromFile(Application.StartupPath + "\Report_Image\logo.jpg")
+            Dim image1 As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
             Dim img As Bitmap = image1
             img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
             Return ms.ToArray
