@@ -160,50 +160,128 @@ Public Class clsSQL
     End Function
 #End Region
 #Region "Prescriptions, dispensing, receipts and case notes"
+    ''' <summary>
+    ''' The columns of patient p and registration r, and psMoreCols, with their FROM: both names
+    ''' decrypted with psKey ('' when none), and the practitioner's name of language piPrintLang.
+    ''' </summary>
+    Private Function sRegPat(ByVal psKey As String, ByVal piPrintLang As Integer, Optional ByVal psMoreCols As String = "") As String
+        Return "p.pat_id, IFNULL(" & sDecrypt("p.pat_chi_name", psKey) & ", '') AS pat_chi_name, IFNULL(" & sDecrypt("p.pat_eng_name", psKey) &
+            ", '') AS pat_eng_name, p.pat_sex, p.pat_dob, p.pat_tel, p.pat_address, r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, r.staff_id, " &
+            sLangCol("s.staff_name", piPrintLang) & " AS staff_name, s.staff_cmp_code, l.location_name" & psMoreCols & " FROM registration r JOIN patient p ON p.pat_id = r.pat_id " &
+            "LEFT JOIN staff s ON s.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id"
+    End Function
+    ''' <summary>
+    ''' The prescriptions p of registrations r up to WHERE: pres_day as text for the dosage sentence,
+    ''' empty pres_regCode and pres_herb for the fill methods.
+    ''' </summary>
+    Private Function sPres() As String
+        Return "SELECT p.pres_id, p.reg_id, CAST(p.pres_day AS CHAR) AS pres_day, p.pres_time, p.pres_pack, p.pres_pack_unit, p.pres_usage, p.pres_show, " &
+            "p.pres_use, p.pres_remark, p.pres_redispense, p.pres_redispense_expiry_date, p.pres_redispense_total_times, '' AS pres_regCode, '' AS pres_herb " &
+            "FROM prescription p JOIN registration r ON r.reg_id = p.reg_id WHERE "
+    End Function
+    ''' <summary>
+    ''' The prescriptions of registration regID of patient patID (an empty value: all).
+    ''' </summary>
     Public Function report_fetchPres(ByVal patID As String, ByVal regID As String) As String
-        Return ""
+        Return sPres() & sFilter("r.pat_id", patID) & " AND " & sFilter("p.reg_id", regID) & " ORDER BY p.pres_id"
     End Function
     Public Function report_fetchPresByID(ByVal presID As String) As String
-        Return ""
+        Return sPres() & "p.pres_id = " & sQuote(presID)
     End Function
+    ''' <summary>
+    ''' The items of prescription psPresID with the names, ratio and code of herb and the method
+    ''' names; piOrder 1 sorts them by item code, any other value in entry order (presDtl_order).
+    ''' </summary>
     Public Function report_fetchPresDetail(ByVal psPresID As String, ByVal piOrder As Integer) As String
-        Return ""
+        Return "SELECT d.pres_id, d.herb_id, h.herb_regcode, d.presDtl_combo, h.herb_name_tc AS presDtl_name_tc, h.herb_name_sc AS presDtl_name_sc, " &
+            "h.herb_name_en_lt AS presDtl_name_en_lt, h.herb_name_en_py AS presDtl_name_en_py, d.presDtl_unit_tc, d.presDtl_unit_sc, d.presDtl_unit_en, " &
+            "d.presDtl_qty, h.herb_ratio AS presDtl_ratio, d.presDtl_remark, d.presDtl_batch_no, IFNULL(m.presMethod_chi_name, '') AS presMethod_chi_name, " &
+            "IFNULL(m.presMethod_eng_name, '') AS presMethod_eng_name FROM prescription_detail d JOIN herb h ON h.herb_id = d.herb_id " &
+            "LEFT JOIN pres_method m ON m.presMethod_id = d.presMethod_id WHERE d.pres_id = " & sQuote(psPresID) &
+            " ORDER BY CASE WHEN " & sNum(piOrder) & " = 1 THEN d.herb_id ELSE '' END, d.presDtl_order"
     End Function
+    ''' <summary>
+    ''' The herbs of combo item psHerbID: Chinese names and units simplified for piPrintLang 1, else
+    ''' traditional; English name by psItemEngName. The combo unit is the combo item's own unit.
+    ''' </summary>
     Public Function report_fetchPresComboDetail(ByVal psHerbID As String, ByVal psItemEngName As String, ByVal piPrintLang As Integer) As String
-        Return ""
+        Dim iLang As Integer = If(piPrintLang = 1, 1, 0)
+        Return "SELECT cd.herbComboDtl_herb_id, " & sLangCol("h.herb_name", iLang) & " AS herbComboDtl_herb_name, " & sLangCol("h.herb_pres_unit", iLang) &
+            " AS herbComboDtl_herb_unit, " & sLangCol("c.herb_pres_unit", iLang) & " AS herbComboDtl_combo_unit, " & sItemEngName(psItemEngName) &
+            " AS herbComboDtl_herb_eng_name, h.herb_pres_unit_en AS herbComboDtl_herb_eng_unit, c.herb_pres_unit_en AS herbComboDtl_combo_eng_unit, " &
+            "cd.herbComboDtl_herb_amt, cd.herbComboDtl_combo_amt FROM herb_combo_detail cd JOIN herb c ON c.herb_id = cd.herb_id " &
+            "JOIN herb h ON h.herb_id = cd.herbComboDtl_herb_id WHERE cd.herb_id = " & sQuote(psHerbID) & " ORDER BY cd.herbComboDtl_order"
     End Function
+    ''' <summary>
+    ''' The dispensings of registration psRegID (psDispNo narrows to one number) with the patient
+    ''' names as stored, for decryptPatName, and the prescription's dosage.
+    ''' </summary>
     Public Function report_fetchDispList(ByVal psRegID As String, ByVal psDispNo As String) As String
-        Return ""
+        Return "SELECT ds.disp_id, ds.disp_no, ds.disp_dt, ds.pres_id, pr.pres_day, pr.pres_time, pr.pres_pack, pr.pres_pack_unit, pr.pres_usage, pr.pres_use, " &
+            sRegPat("", 0) & " JOIN dispense ds ON ds.reg_id = r.reg_id JOIN prescription pr ON pr.pres_id = ds.pres_id WHERE r.reg_id = " & sQuote(psRegID) &
+            " AND " & sFilter("ds.disp_no", psDispNo) & " ORDER BY ds.disp_no"
     End Function
+    ''' <summary>
+    ''' The items given in dispensing psDispID (psDispNo narrows to one number): total quantity =
+    ''' daily quantity × days.
+    ''' </summary>
     Public Function report_fetchDispDetail(ByVal psDispID As String, ByVal psDispNo As String) As String
-        Return ""
+        Return "SELECT ds.disp_id, ds.disp_no, d.herb_id, h.herb_name_tc, h.herb_name_sc, h.herb_name_en_lt, h.herb_name_en_py, d.presDtl_unit_tc, " &
+            "d.presDtl_unit_sc, d.presDtl_unit_en, d.presDtl_qty, d.presDtl_qty * pr.pres_day AS presDtl_total_qty, d.presDtl_batch_no FROM dispense ds " &
+            "JOIN prescription pr ON pr.pres_id = ds.pres_id JOIN prescription_detail d ON d.pres_id = ds.pres_id JOIN herb h ON h.herb_id = d.herb_id " &
+            "WHERE ds.disp_id = " & sQuote(psDispID) & " AND " & sFilter("ds.disp_no", psDispNo) & " ORDER BY ds.disp_no, d.presDtl_order"
     End Function
     Public Function report_fetchPayDetail(ByVal psPayID As String) As String
-        Return ""
+        Return "SELECT y.*, r.reg_no, l.location_name FROM payment y LEFT JOIN registration r ON r.reg_id = y.reg_id " &
+            "LEFT JOIN location l ON l.location_id = y.location_id WHERE y.pay_id = " & sQuote(psPayID)
     End Function
     Public Function reportHL_fetchConsultInfo(ByVal regId As String) As String
-        Return ""
+        Return "SELECT r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, s.staff_name_tc, s.staff_name_sc, s.staff_name_en, s.staff_cmp_code, l.location_name " &
+            "FROM registration r LEFT JOIN staff s ON s.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id WHERE r.reg_id = " & sQuote(regId)
     End Function
+    ''' <summary>
+    ''' One row: the fees and total of registration reg_id's payments, void ones left out.
+    ''' </summary>
     Public Function reportHL_fetchTotalFee(ByVal reg_id As String) As String
-        Return ""
+        Return "SELECT IFNULL(SUM(pay_consult_fee), 0) AS consult_fee, IFNULL(SUM(pay_herb_fee), 0) AS herb_fee, IFNULL(SUM(pay_cure_fee), 0) AS cure_fee, " &
+            "IFNULL(SUM(pay_inspect_fee), 0) AS inspect_fee, IFNULL(SUM(pay_discount), 0) AS discount, IFNULL(SUM(pay_amount), 0) AS total_fee " &
+            "FROM payment WHERE pay_void = 0 AND reg_id = " & sQuote(reg_id)
     End Function
+    ''' <summary>
+    ''' The patient and registration on a receipt; psRegID and psPatID filter (empty: all), psEncrypt
+    ''' is the name key, piPrintLang the practitioner's name language.
+    ''' </summary>
     Public Function report_fetchRecPatInfo(ByVal psRegID As String, ByVal psPatID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
-        Return ""
+        Return "SELECT " & sRegPat(psEncrypt, piPrintLang) & " WHERE " & sFilter("r.reg_id", psRegID) & " AND " & sFilter("p.pat_id", psPatID) & " ORDER BY r.reg_id"
     End Function
+    ''' <summary>
+    ''' As report_fetchRecPatInfo, with the patient's pay group.
+    ''' </summary>
     Public Function report_fetchPGInfo(ByVal psPatID As String, ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
-        Return ""
+        Return "SELECT " & sRegPat(psEncryptKey, piPrintLang, ", p.payGrp_id, IFNULL(g.payGrp_item_name, '') AS payGrp_item_name") &
+            " LEFT JOIN pay_group g ON g.payGrp_id = p.payGrp_id WHERE " & sFilter("r.reg_id", psRegID) & " AND " & sFilter("p.pat_id", psPatID) & " ORDER BY r.reg_id"
     End Function
+    ''' <summary>
+    ''' The case notes' patient and registration psRegID; names decrypted with psEncryptKey, the
+    ''' practitioner's name of language piPrintLang (-1 and 0: traditional).
+    ''' </summary>
     Public Function fetchPatCN(ByVal psRegID As String, ByVal psEncryptKey As String, ByVal piPrintLang As Integer) As String
-        Return ""
+        Return "SELECT " & sRegPat(psEncryptKey, piPrintLang) & " WHERE r.reg_id = " & sQuote(psRegID)
     End Function
     Public Function fetchPresListCN(ByVal regID As String) As String
-        Return ""
+        Return "SELECT * FROM prescription WHERE reg_id = " & sQuote(regID) & " ORDER BY pres_id"
     End Function
     Public Function fetchPresDtlCN(ByVal regID As String) As String
-        Return ""
+        Return "SELECT d.*, h.herb_name_tc, h.herb_name_sc, h.herb_name_en_lt, h.herb_name_en_py, IFNULL(m.presMethod_chi_name, '') AS presMethod_chi_name, " &
+            "IFNULL(m.presMethod_eng_name, '') AS presMethod_eng_name FROM prescription p JOIN prescription_detail d ON d.pres_id = p.pres_id JOIN herb h ON h.herb_id = d.herb_id " &
+            "LEFT JOIN pres_method m ON m.presMethod_id = d.presMethod_id WHERE p.reg_id = " & sQuote(regID) & " ORDER BY d.pres_id, d.presDtl_order"
     End Function
+    ''' <summary>
+    ''' The pay group of registration regID's patient.
+    ''' </summary>
     Public Function fetchPaymentGrp(ByVal regID As String) As String
-        Return ""
+        Return "SELECT g.payGrp_id, g.payGrp_item_name FROM registration r JOIN patient p ON p.pat_id = r.pat_id JOIN pay_group g ON g.payGrp_id = p.payGrp_id " &
+            "WHERE r.reg_id = " & sQuote(regID)
     End Function
 #End Region
 #Region "Income"

@@ -1619,7 +1619,7 @@ Public Class clsReport
                     If dblPresPack = 0.5 Then
                         sPack = ", Each Time 0.5 " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
                     ElseIf (dblPresPack - Math.Ceiling(dblPresPack)) < 0 Then
-                        sPack = ", Earch Time " & Math.Ceiling(dblPresPack) - 1 & ".5 " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
+                        sPack = ", Each Time " & Math.Ceiling(dblPresPack) - 1 & ".5 " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
                     Else
                         sPack = ", Each Time " & Math.Ceiling(dblPresPack) & " " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
                     End If
@@ -1649,7 +1649,7 @@ Public Class clsReport
                     End If
                 Case 2, 3
                     If dblPresTotalQty = 0.5 Then
-                        sTotal = ", Total 0.5" & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
+                        sTotal = ", Total 0.5 " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
                     ElseIf (dblPresTotalQty - Math.Ceiling(dblPresTotalQty)) < 0 Then
                         sTotal = ", Total " & Math.Ceiling(dblPresTotalQty) - 1 & ".5 " & packUnitLangTrans(drPresList(sPackUnit).ToString, gsSelectedLang)
                     Else
@@ -1689,11 +1689,11 @@ Public Class clsReport
             Else
                 Select Case gsSelectedLang
                     Case 1
-                        sInOutDesc = "內服"
+                        sInOutDesc = "内服"
                     Case 2, 3
                         sInOutDesc = "Internal Use"
                     Case Else
-                        sInOutDesc = "内服"
+                        sInOutDesc = "內服"
                 End Select
             End If
 
