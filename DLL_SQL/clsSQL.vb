@@ -123,40 +123,70 @@ Public Class clsSQL
     End Function
 #End Region
 #Region "Patients"
+    ''' <summary>
+    ''' The label fields of patient psPatID, names decrypted with psEncryptKey.
+    ''' </summary>
     Public Function report_getPatLabelData(ByVal psPatID As String, ByVal psEncryptKey As String) As String
-        Return ""
+        Return "SELECT pat_id, COALESCE(" & sDecrypt("pat_chi_name", psEncryptKey) & ", '') AS pat_chi_name, COALESCE(" &
+            sDecrypt("pat_eng_name", psEncryptKey) & ", '') AS pat_eng_name, pat_sex, pat_dob, pat_tel FROM patient WHERE pat_id = " & sQuote(psPatID)
     End Function
+    ''' <summary>
+    ''' The patient of registration regID, names decrypted with psEncrypt; patID "" takes the
+    ''' registration's patient whoever it is. staff_name is the practitioner's name in piPrintLang.
+    ''' </summary>
     Public Function report_fetchPatInfo(ByVal patID As String, ByVal regID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
-        Return ""
+        Return "SELECT p.pat_id, COALESCE(" & sDecrypt("p.pat_chi_name", psEncrypt) & ", '') AS pat_chi_name, COALESCE(" &
+            sDecrypt("p.pat_eng_name", psEncrypt) & ", '') AS pat_eng_name, p.pat_sex, p.pat_dob, p.pat_tel, p.pat_address, " &
+            "r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, s." & sLangCol("staff_name", piPrintLang) & " AS staff_name, s.staff_cmp_code, " &
+            "l.location_name FROM registration r JOIN patient p ON p.pat_id = r.pat_id LEFT JOIN staff s ON s.staff_id = r.staff_id " &
+            "LEFT JOIN location l ON l.location_id = r.location_id WHERE r.reg_id = " & sQuote(regID) & " AND " & sFilter("p.pat_id", patID)
     End Function
     Public Function report_fetchAllergy(ByVal psPatID As String) As String
-        Return ""
+        Return "SELECT patAllergy_herb FROM patient_allergy WHERE pat_id = " & sQuote(psPatID) & " ORDER BY patAllergy_herb"
     End Function
+    ''' <summary>
+    ''' Patients with names as stored: psPatID "" gives every patient, pbActiveOnly only those with
+    ''' pat_status 1.
+    ''' </summary>
     Public Function patInfo_getPatData(ByVal psPatID As String, ByVal pbActiveOnly As Boolean) As String
-        Return ""
+        Return "SELECT pat_id, pat_chi_name, pat_eng_name, pat_sex, pat_dob, pat_tel, pat_address, payGrp_id, pat_status FROM patient WHERE " &
+            sFilter("pat_id", psPatID) & " AND (" & sFlag(pbActiveOnly) & " = 0 OR pat_status = 1) ORDER BY pat_id"
     End Function
 #End Region
 #Region "Acupuncture and massage"
+    ''' <summary>
+    ''' The points of registration psRegID with their group's remark, sorted by acup_id and then
+    ''' acupDtl_order.
+    ''' </summary>
     Public Function report_fetchAcupoint(ByVal psRegID As String) As String
-        Return ""
+        Return "SELECT a.acup_id, a.acup_remark, d.acupDtl_order, d.acupDtl_grp, d.acupDtl_main, d.acupDtl_eng_grp, d.acupDtl_eng_main, " &
+            "d.acupDtl_method, d.acupDtl_position FROM acupoint a JOIN acupoint_detail d ON d.acup_id = a.acup_id WHERE a.reg_id = " &
+            sQuote(psRegID) & " ORDER BY a.acup_id, d.acupDtl_order"
     End Function
     Public Function report_fetchAcupointRemark(ByVal psRegID As String) As String
-        Return ""
+        Return "SELECT acup_id, acup_remark FROM acupoint WHERE reg_id = " & sQuote(psRegID) & " ORDER BY acup_id"
     End Function
+    ''' <summary>
+    ''' The method whose Chinese or English name is sName.
+    ''' </summary>
     Public Function RefreshAcupMethod(ByVal sName As String) As String
-        Return ""
+        Return "SELECT acupMethod_chi_name, acupMethod_eng_name FROM acup_method WHERE " & sQuote(sName) & " IN (acupMethod_chi_name, acupMethod_eng_name)"
     End Function
+    ''' <summary>
+    ''' The position whose Chinese or English name is sName.
+    ''' </summary>
     Public Function RefreshAcupPosition(ByVal sName As String) As String
-        Return ""
+        Return "SELECT acupPos_chi_name, acupPos_eng_name FROM acup_position WHERE " & sQuote(sName) & " IN (acupPos_chi_name, acupPos_eng_name)"
     End Function
     Public Function fetchAcupoint(ByVal psreg_id As String) As String
-        Return ""
+        Return "SELECT acup_id, reg_id, acup_remark FROM acupoint WHERE reg_id = " & sQuote(psreg_id) & " ORDER BY acup_id"
     End Function
     Public Function fetchAcupointDetail(ByVal psreg_id As String) As String
-        Return ""
+        Return "SELECT d.* FROM acupoint_detail d JOIN acupoint a ON a.acup_id = d.acup_id WHERE a.reg_id = " & sQuote(psreg_id) &
+            " ORDER BY d.acup_id, d.acupDtl_order"
     End Function
     Public Function fetchMassage(ByVal psRegID As String) As String
-        Return ""
+        Return "SELECT massage_remark FROM massage WHERE reg_id = " & sQuote(psRegID)
     End Function
 #End Region
 #Region "Prescriptions, dispensing, receipts and case notes"

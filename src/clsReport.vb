@@ -297,7 +297,7 @@ Public Class clsReport
                     ' separator before adding its heading.
                     If CInt(.Item(iIndex)("acup_id").ToString.Trim.Split("-")(1).Replace("A", "")) <> iRecordIndex Then
                         If iRecordIndex <> 0 Then
-                            sResult = sResult.Substring(0, sResult.Trim.Length - 1) & vbCrLf & vbCrLf & "其它詳情 " & CInt(.Item(iIndex)("acup_id").ToString.Trim.Split("-")(1).Replace("A", "")) & ": " & vbCrLf & "    " & .Item(iIndex)("acupDtl_grp") & "-" & .Item(iIndex)("acupDtl_main") & "；"
+                            sResult = sResult.Substring(0, sResult.Length - 1) & vbCrLf & vbCrLf & "其它詳情 " & CInt(.Item(iIndex)("acup_id").ToString.Trim.Split("-")(1).Replace("A", "")) & ": " & vbCrLf & "    " & .Item(iIndex)("acupDtl_grp") & "-" & .Item(iIndex)("acupDtl_main") & "；"
                         Else
                             sResult += vbCrLf & vbCrLf & "其它詳情 " & CInt(.Item(iIndex)("acup_id").ToString.Trim.Split("-")(1).Replace("A", "")) & ": " & vbCrLf & "    " & .Item(iIndex)("acupDtl_grp") & "-" & .Item(iIndex)("acupDtl_main") & "；"
                         End If
@@ -380,7 +380,7 @@ Public Class clsReport
 
             If sResult.Trim.Length = 0 Then Return ""
 
-            Return sResult.Substring(0, sResult.Length - 1)
+            Return sResult
 
         Catch ex As Exception
             Return ""
@@ -954,8 +954,8 @@ Public Class clsReport
                     sResult += ", "
                 End If
                 sResult += getPositionName("ENG", psPos)
-                sResult += ")"
             End If
+            sResult += ")"
             sResult_array = sResult.Split(",")
             If sResult_array(0).ToString.Trim.Replace("(", "") = "" And sResult_array(0).ToString.Trim.Replace(")", "") = "" Then
                 Return ""
