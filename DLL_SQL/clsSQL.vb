@@ -207,26 +207,110 @@ Public Class clsSQL
     End Function
 #End Region
 #Region "Income"
+    ''' <summary>
+    ''' The joins of the income queries and WHERE: payment p, its registration r, the practitioner s and the patient pt of r.
+    ''' </summary>
+    Private Function sIncomeFrom() As String
+        Return " FROM payment p JOIN registration r ON r.reg_id = p.reg_id JOIN staff s ON s.staff_id = r.staff_id" &
+            " JOIN patient pt ON pt.pat_id = r.pat_id WHERE "
+    End Function
+    ''' <summary>
+    ''' A condition that leaves voided payments out unless pbShowVoid.
+    ''' </summary>
+    Private Function sVoid(ByVal pbShowVoid As Boolean) As String
+        Return "(" & sFlag(pbShowVoid) & " = 1 OR p.pay_void = 0)"
+    End Function
+    ''' <summary>
+    ''' A fee-kind filter: a non-empty psFilter, whatever its text, keeps only payments whose psFeeColumn is above 0.
+    ''' </summary>
+    Private Function sCharges(ByVal psFilter As String, ByVal psFeeColumn As String) As String
+        Return "(" & sQuote(psFilter) & " = '' OR " & psFeeColumn & " > 0)"
+    End Function
+    ''' <summary>
+    ''' The payments of the day psDate, voided ones left out, patient names as stored (clsReport decrypts them).
+    ''' psCMPCode is the practitioner code of the payment's registration, psLocationId the payment's location,
+    ''' psMethod its payment method.
+    ''' </summary>
     Public Function report_fetchDialyIncomeDetailData(ByVal psCMPCode As String, ByVal psDate As String, ByVal psLocationId As String, ByVal psMethod As String) As String
-        Return ""
+        Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, pt.pat_chi_name, pt.pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_method," &
+            " p.pay_consult_fee, p.pay_herb_fee, p.pay_cure_fee, p.pay_inspect_fee, p.pay_discount, p.pay_amount, p.pay_customize" & sIncomeFrom() &
+            "p.pay_void = 0 AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " &
+            sFilter("p.location_id", psLocationId) & " AND " & sFilter("p.pay_method", psMethod) & " ORDER BY p.pay_date, p.pay_id"
     End Function
+    ''' <summary>
+    ''' The flat rows that the day's cross-tab pivots: a row per payment (pay_id, with its patient and practitioner),
+    ''' pay_method the column key, pay_amount the value. psPayId, psPatId and psPayMethod narrow to one payment,
+    ''' patient or method; psCustomize to the payments of that customised charge (pay_customize). Voided payments,
+    ''' marked by pay_void, only with pbShowVoid. psEncryptKey decrypts the names; a name that does not decrypt gives ''.
+    ''' </summary>
     Public Function report_fetchDialyIncomeDetailDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String, ByVal psPayId As String, ByVal psPatId As String, ByVal psCustomize As String) As String
-        Return ""
+        Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, IFNULL(" & sDecrypt("pt.pat_chi_name", psEncryptKey) & ", '') AS pat_chi_name, IFNULL(" &
+            sDecrypt("pt.pat_eng_name", psEncryptKey) & ", '') AS pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_customize, p.pay_void," &
+            " p.pay_method, p.pay_amount" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
+            sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
+            " AND " & sFilter("p.pay_id", psPayId) & " AND " & sFilter("r.pat_id", psPatId) & " AND " & sFilter("p.pay_customize", psCustomize) &
+            " ORDER BY p.pay_date, p.pay_id"
     End Function
+    ''' <summary>
+    ''' The day's totals per payment method: pay_count and pay_amount, and in pat_names the names of the patients who
+    ''' paid so, decrypted with psEncryptKey. With pbShowVoid the voided payments come as rows of their own (pay_void 1),
+    ''' never summed with the others.
+    ''' </summary>
     Public Function report_fetchDailyPaymentMethodSummary(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String) As String
-        Return ""
+        Dim sName As String = "IFNULL(" & sDecrypt("pt.pat_chi_name", psEncryptKey) & ", '')"
+        Return "SELECT p.pay_method, p.pay_void, COUNT(*) AS pay_count, SUM(p.pay_amount) AS pay_amount, GROUP_CONCAT(DISTINCT " & sName &
+            " ORDER BY " & sName & " SEPARATOR ', ') AS pat_names" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) &
+            " AND " & sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
+            " GROUP BY p.pay_method, p.pay_void ORDER BY p.pay_method, p.pay_void"
     End Function
+    ''' <summary>
+    ''' The payments from psFromDate to psToDate (both days in; an empty one leaves that end open), one row each with
+    ''' its fees. Each non-empty fee-kind filter keeps only the payments that charge that kind (fee above 0), whatever
+    ''' its text: psHerbFilter pay_herb_fee, psConsultFilter pay_consult_fee, psCureFilter (treatment) pay_cure_fee,
+    ''' psInspectFilter pay_inspect_fee; several narrow together. Voided payments only with pbShowVoid.
+    ''' </summary>
     Public Function report_fetchPeriodDialyRecord(ByVal psCMPCode As String, ByVal psFromDate As String, ByVal psToDate As String, ByVal psLocationId As String, ByVal psPayMethod As String, ByVal pbShowVoid As Boolean, ByVal psHerbFilter As String, ByVal psConsultFilter As String, ByVal psCureFilter As String, ByVal psInspectFilter As String) As String
-        Return ""
+        Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, s.staff_cmp_code, p.location_id, p.pay_method, p.pay_void, p.pay_consult_fee," &
+            " p.pay_herb_fee, p.pay_cure_fee, p.pay_inspect_fee, p.pay_discount, p.pay_amount, p.pay_customize" & sIncomeFrom() & sVoid(pbShowVoid) &
+            " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND (" & sQuote(psFromDate) & " = '' OR DATE(p.pay_date) >= " & sQuote(psFromDate) &
+            ") AND (" & sQuote(psToDate) & " = '' OR DATE(p.pay_date) <= " & sQuote(psToDate) & ") AND " & sFilter("p.location_id", psLocationId) &
+            " AND " & sFilter("p.pay_method", psPayMethod) & " AND " & sCharges(psHerbFilter, "p.pay_herb_fee") & " AND " &
+            sCharges(psConsultFilter, "p.pay_consult_fee") & " AND " & sCharges(psCureFilter, "p.pay_cure_fee") & " AND " &
+            sCharges(psInspectFilter, "p.pay_inspect_fee") & " ORDER BY p.pay_date, p.pay_id"
     End Function
+    ''' <summary>
+    ''' A row per day (pay_day, 'yyyy-MM-dd' text) of the month psMonth of psYear: pay_count and the sums of the fees, discounts and
+    ''' amounts, voided payments left out.
+    ''' </summary>
     Public Function report_fetchMonthlyIncomeOverviewlData(ByVal psCMPCode As String, ByVal psYear As String, ByVal psMonth As String, ByVal psLocationId As String) As String
-        Return ""
+        Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, COUNT(*) AS pay_count, SUM(p.pay_consult_fee) AS pay_consult_fee, SUM(p.pay_herb_fee) AS pay_herb_fee," &
+            " SUM(p.pay_cure_fee) AS pay_cure_fee, SUM(p.pay_inspect_fee) AS pay_inspect_fee, SUM(p.pay_discount) AS pay_discount," &
+            " SUM(p.pay_amount) AS pay_amount" & sIncomeFrom() & "p.pay_void = 0 AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
+            sFilter("YEAR(p.pay_date)", psYear) & " AND " & sFilter("MONTH(p.pay_date)", psMonth) & " AND " & sFilter("p.location_id", psLocationId) &
+            " GROUP BY pay_day ORDER BY pay_day"
     End Function
+    ''' <summary>
+    ''' The flat rows that the month's cross-tab pivots: a row per payment, pay_day the row key, pay_method the column
+    ''' key, pay_amount the value. Voided payments, marked by pay_void, only with pbShowVoid.
+    ''' </summary>
     Public Function report_fetchMonthlyIncomeOverviewlDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psYear As String, ByVal psMonth As String) As String
-        Return ""
+        Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, p.pay_id, s.staff_cmp_code, p.location_id, p.pay_void, p.pay_method, p.pay_amount" & sIncomeFrom() &
+            sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sFilter("p.location_id", psLocationID) & " AND " &
+            sFilter("YEAR(p.pay_date)", psYear) & " AND " & sFilter("MONTH(p.pay_date)", psMonth) & " ORDER BY pay_day, p.pay_id"
     End Function
+    ''' <summary>
+    ''' The overview of the day psDtFilter: a row per practitioner with pay_count, pat_count and the sums of the fees,
+    ''' discounts and amounts. With pbShowVoid the voided payments come as rows of their own (pay_void 1). iScheduleUse 1
+    ''' (consultations are booked in the schedule) counts a payment on the day of its registration, any other value on
+    ''' the day it was paid.
+    ''' </summary>
     Public Function fetch_dailyIncomeOverview(ByVal psDtFilter As String, ByVal pbShowVoid As Boolean, ByVal iScheduleUse As Integer, ByVal psLocationId As String) As String
-        Return ""
+        Return "SELECT s.staff_id, s.staff_cmp_code, s.staff_name_tc, s.staff_name_sc, s.staff_name_en, p.pay_void, COUNT(*) AS pay_count," &
+            " COUNT(DISTINCT r.pat_id) AS pat_count, SUM(p.pay_consult_fee) AS pay_consult_fee, SUM(p.pay_herb_fee) AS pay_herb_fee," &
+            " SUM(p.pay_cure_fee) AS pay_cure_fee, SUM(p.pay_inspect_fee) AS pay_inspect_fee, SUM(p.pay_discount) AS pay_discount," &
+            " SUM(p.pay_amount) AS pay_amount" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("DATE(IF(" & sNum(iScheduleUse) &
+            " = 1, r.reg_date, p.pay_date))", psDtFilter) & " AND " & sFilter("p.location_id", psLocationId) &
+            " GROUP BY s.staff_id, p.pay_void ORDER BY s.staff_id, p.pay_void"
     End Function
 #End Region
 #Region "Stock and purchasing"
