@@ -13,8 +13,8 @@ Module Program
             Console.WriteLine("  " & drLocation("location_id").ToString & " " & drLocation("location_name").ToString)
         Next
         Console.WriteLine("Payment methods on 2026-12-01:")
-        For Each drSummary As DataRowView In rpt.readPayMethodSummary("", "", False, "2026-12-01", "").DataView
-            Console.WriteLine("  " & String.Join(" ", drSummary.Row.ItemArray))
+        For Each drSummary As DataRowView In rpt.readPayMethodSummary("", "", False, "2026-12-01", "tcma").DataView
+            Console.WriteLine("  " & drSummary("pay_method").ToString & " " & drSummary("pay_amount").ToString & " " & drSummary("pat_names").ToString)
         Next
         Console.WriteLine("Prescriptions of registration RB1:")
         Dim dtGS As DataTable = New clsDB("SELECT * FROM general_setting").DataTable
