@@ -230,82 +230,196 @@ Public Class clsSQL
     End Function
 #End Region
 #Region "Stock and purchasing"
+    ' Private helpers of this region: the header and the lines of one stock document of a doc_type.
+    Private Function sDocInfo(ByVal psDocType As String, ByVal psDocID As String) As String
+        Return "SELECT d.doc_id, d.doc_type, d.doc_dt, d.location_id, IFNULL(l.location_name, '') AS location_name, d.doc_supplier, d.doc_remark, " &
+            "d.staff_id, IFNULL(st.staff_name_tc, '') AS staff_name_tc, IFNULL(st.staff_name_en, '') AS staff_name_en FROM stock_doc d " &
+            "LEFT JOIN location l ON l.location_id = d.location_id LEFT JOIN staff st ON st.staff_id = d.staff_id " &
+            "WHERE d.doc_type = " & sQuote(psDocType) & " AND d.doc_id = " & sQuote(psDocID)
+    End Function
+    Private Function sDocDetail(ByVal psDocType As String, ByVal psDocID As String, ByVal psItemEngName As String) As String
+        Return "SELECT dd.doc_id, dd.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_pres_unit_tc, h.herb_pres_unit_en, " &
+            "dd.docDtl_qty, dd.docDtl_price, dd.docDtl_qty * dd.docDtl_price AS docDtl_amt, dd.docDtl_batch_no FROM stock_doc d " &
+            "JOIN stock_doc_detail dd ON dd.doc_id = d.doc_id JOIN herb h ON h.herb_id = dd.herb_id " &
+            "WHERE d.doc_type = " & sQuote(psDocType) & " AND d.doc_id = " & sQuote(psDocID) & " ORDER BY dd.herb_id"
+    End Function
+    ' The prescribed items of the registrations of a period (empty bound: open), each line's usage
+    ' (a day's amount × days) as used_qty; "not at site" lines (no stock row of the item at the
+    ' registration's location) only when pbShowNotAtSite.
+    Private Function sUsage(ByVal psFrom As String, ByVal psTo As String, ByVal psLocationId As String, ByVal pbShowNotAtSite As Boolean) As String
+        Return "FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id JOIN registration r ON r.reg_id = p.reg_id " &
+            "JOIN herb h ON h.herb_id = pd.herb_id JOIN staff st ON st.staff_id = r.staff_id " &
+            "WHERE (" & sQuote(psFrom) & " = '' OR DATE(r.reg_date) >= " & sQuote(psFrom) & ") AND (" & sQuote(psTo) & " = '' OR DATE(r.reg_date) <= " & sQuote(psTo) & ") AND " &
+            sFilter("r.location_id", psLocationId) & " AND (" & sFlag(pbShowNotAtSite) & " = 1 OR EXISTS (SELECT 1 FROM stock s WHERE s.herb_id = pd.herb_id AND s.location_id = r.location_id))"
+    End Function
+    ''' <summary>
+    ''' Each stock row (item at a location). bShowMin: only rows whose stock_qty is below the item's
+    ''' herb_min_qty; bShowDisable: items of herb_status 0 too; psItemEngName picks herb_name_en.
+    ''' </summary>
     Public Function report_fetch_stockInfo(ByVal sBrand As String, ByVal sType As String, ByVal bShowMin As Boolean, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal bShowDisable As Boolean, ByVal psItemId As String) As String
-        Return ""
+        Return "SELECT h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_brand, h.herb_type, h.herb_pres_unit_tc, h.herb_pres_unit_en, " &
+            "h.herb_min_qty, h.herb_status, s.location_id, l.location_name, s.stock_qty FROM herb h JOIN stock s ON s.herb_id = h.herb_id " &
+            "JOIN location l ON l.location_id = s.location_id WHERE " & sFilter("h.herb_brand", sBrand) & " AND " & sFilter("h.herb_type", sType) & " AND (" &
+            sFlag(bShowMin) & " = 0 OR s.stock_qty < h.herb_min_qty) AND " & sFilter("s.location_id", psLocationId) & " AND (" & sFlag(bShowDisable) &
+            " = 1 OR h.herb_status = 1) AND " & sFilter("h.herb_id", psItemId) & " ORDER BY h.herb_id, s.location_id"
     End Function
+    ''' <summary>
+    ''' Each item's usage (used_qty) in the registrations from psFrom to psTo (dates, inclusive) of the
+    ''' practitioner whose staff_cmp_code is psCMPCode. iShowNotAtSite False leaves out the lines of an
+    ''' item that has no stock row at the registration's location.
+    ''' </summary>
     Public Function fetchHerbUsed(ByVal psCMPCode As String, ByVal psFrom As String, ByVal psTo As String, ByVal psBrand As String, ByVal psItemID As String, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal iShowNotAtSite As Boolean) As String
-        Return ""
+        Return "SELECT h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_brand, h.herb_pres_unit_tc, h.herb_pres_unit_en, " &
+            "SUM(pd.presDtl_qty * p.pres_day) AS used_qty " & sUsage(psFrom, psTo, psLocationId, iShowNotAtSite) & " AND " & sFilter("st.staff_cmp_code", psCMPCode) &
+            " AND " & sFilter("h.herb_brand", psBrand) & " AND " & sFilter("h.herb_id", psItemID) & " GROUP BY h.herb_id ORDER BY h.herb_id"
     End Function
+    ''' <summary>
+    ''' Each item's usage in the month (used_qty) and its cost: used_qty × herb_cost (total_cost).
+    ''' </summary>
     Public Function fetchHerbCost(ByVal psYear As String, ByVal psMonth As String, ByVal psLocationId As String, ByVal psItemId As String) As String
-        Return ""
+        Return "SELECT h.herb_id, h.herb_name_tc, h.herb_name_en_lt, h.herb_name_en_py, h.herb_pres_unit_tc, h.herb_pres_unit_en, h.herb_cost, " &
+            "SUM(pd.presDtl_qty * p.pres_day) AS used_qty, SUM(pd.presDtl_qty * p.pres_day) * h.herb_cost AS total_cost " & sUsage("", "", psLocationId, True) &
+            " AND " & sFilter("YEAR(r.reg_date)", psYear) & " AND " & sFilter("MONTH(r.reg_date)", psMonth) & " AND " & sFilter("h.herb_id", psItemId) &
+            " GROUP BY h.herb_id ORDER BY h.herb_id"
     End Function
+    ''' <summary>
+    ''' Each practitioner's usage of each item from psFrom to psTo (dates, inclusive): used_qty and
+    ''' total_cost (× herb_cost). iShowNotAtSite as in fetchHerbUsed.
+    ''' </summary>
     Public Function fetchCMPUsageCost(ByVal psFrom As String, ByVal psTo As String, ByVal psItemEngName As String, ByVal psStaffID As String, ByVal psHerbID As String, ByVal psLocationId As String, ByVal iShowNotAtSite As Boolean) As String
-        Return ""
+        Return "SELECT st.staff_id, st.staff_name_tc, st.staff_name_en, h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_cost, " &
+            "SUM(pd.presDtl_qty * p.pres_day) AS used_qty, SUM(pd.presDtl_qty * p.pres_day) * h.herb_cost AS total_cost " & sUsage(psFrom, psTo, psLocationId, iShowNotAtSite) &
+            " AND " & sFilter("st.staff_id", psStaffID) & " AND " & sFilter("h.herb_id", psHerbID) & " GROUP BY st.staff_id, h.herb_id ORDER BY st.staff_id, h.herb_id"
     End Function
     Public Function report_fetchPOInfo(ByVal psPOID As String) As String
-        Return ""
+        Return sDocInfo("PO", psPOID)
     End Function
     Public Function report_fetchPODetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return sDocDetail("PO", psPOID, psItemEngName)
     End Function
     Public Function report_fetchSSInfo(ByVal psPOID As String) As String
-        Return ""
+        Return sDocInfo("SS", psPOID)
     End Function
     Public Function report_fetchSSDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return sDocDetail("SS", psPOID, psItemEngName)
     End Function
     Public Function report_fetchSIInfo(ByVal psPOID As String) As String
-        Return ""
+        Return sDocInfo("SI", psPOID)
     End Function
     Public Function report_fetchSIDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return sDocDetail("SI", psPOID, psItemEngName)
     End Function
     Public Function report_fetchSTInfo(ByVal psPOID As String) As String
-        Return ""
+        Return sDocInfo("ST", psPOID)
     End Function
     Public Function report_fetchSTDetail(ByVal psPOID As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return sDocDetail("ST", psPOID, psItemEngName)
     End Function
     Public Function report_fetchSAInfo(ByVal psSAID As String) As String
-        Return ""
+        Return sDocInfo("SA", psSAID)
     End Function
     Public Function report_fetchSADetail(ByVal psSAID As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return sDocDetail("SA", psSAID, psItemEngName)
     End Function
+    ''' <summary>
+    ''' The stock-take list: each item with its stock at all locations (stock_qty). psSortColName is
+    ''' one of herb_id, herb_name_tc, herb_name_en, herb_brand, herb_type, stock_qty (anything else
+    ''' sorts by herb_id), ascending when pbIsAsc; piHideDeactivated 1 hides herb_status 0 items;
+    ''' pbShowNoStk False hides items whose stock_qty is 0 (or that have no stock row).
+    ''' </summary>
     Public Function report_fetchSTListDetail(ByVal psItemEngName As String, ByVal psBrand As String, ByVal psSortColName As String, ByVal pbIsAsc As Boolean, ByVal piHideDeactivated As Integer, ByVal pbShowNoStk As Boolean) As String
-        Return ""
+        Dim sSort As String = If(Array.IndexOf({"herb_id", "herb_name_tc", "herb_name_en", "herb_brand", "herb_type", "stock_qty"}, psSortColName) >= 0, psSortColName, "herb_id")
+        Return "SELECT * FROM (SELECT h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_brand, h.herb_type, h.herb_pres_unit_tc, " &
+            "h.herb_pres_unit_en, h.herb_status, IFNULL(SUM(s.stock_qty), 0) AS stock_qty FROM herb h LEFT JOIN stock s ON s.herb_id = h.herb_id WHERE " &
+            sFilter("h.herb_brand", psBrand) & " AND (" & sNum(piHideDeactivated) & " <> 1 OR h.herb_status <> 0) GROUP BY h.herb_id) t WHERE " &
+            sFlag(pbShowNoStk) & " = 1 OR stock_qty <> 0 ORDER BY " & sSort & If(pbIsAsc, " ASC", " DESC") & ", herb_id"
     End Function
+    ''' <summary>
+    ''' The stock takes (doc_type ST) of a location in the year psStkTakeYear, latest first.
+    ''' </summary>
     Public Function fetchStkTakeDate(ByVal psLocationId As String, ByVal psStkTakeYear As String) As String
-        Return ""
+        Return "SELECT doc_id AS stkTake_id, doc_dt AS stkTake_dt, YEAR(doc_dt) AS stkTake_year, location_id FROM stock_doc WHERE doc_type = 'ST' AND " &
+            sFilter("location_id", psLocationId) & " AND " & sFilter("YEAR(doc_dt)", psStkTakeYear) & " ORDER BY doc_dt DESC"
     End Function
     Public Function fetchLongStkTakeDT(ByVal psStkTakeID As String) As String
-        Return ""
+        Return "SELECT doc_dt AS stkTake_dt FROM stock_doc WHERE doc_type = 'ST' AND doc_id = " & sQuote(psStkTakeID)
     End Function
+    ''' <summary>
+    ''' Each item's count at the last stock take (last_qty) and at this one (this_qty), the stock in
+    ''' (SI), out (SS), adjusted (SA, signed) and used by prescriptions after psLastStkTakeDT up to
+    ''' psThisStkTakeDT, and varience_qty = this_qty - (last_qty + in_qty - out_qty + adj_qty - used_qty).
+    ''' Documents and registrations of the location psLocationId only.
+    ''' </summary>
     Public Function fetchStkVarience(ByVal psThisStkTakeID As String, ByVal psLastStkTakeID As String, ByVal psThisStkTakeDT As String, ByVal psLastStkTakeDT As String, ByVal psItemEngName As String, ByVal psLocationId As String, ByVal psItemId As String) As String
-        Return ""
+        Return "SELECT h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_pres_unit_tc, h.herb_pres_unit_en, t.*, " &
+            "t.this_qty - (t.last_qty + t.in_qty - t.out_qty + t.adj_qty - t.used_qty) AS varience_qty FROM (SELECT x.herb_id AS item_id, " &
+            "SUM(x.last_qty) AS last_qty, SUM(x.in_qty) AS in_qty, SUM(x.out_qty) AS out_qty, SUM(x.adj_qty) AS adj_qty, SUM(x.used_qty) AS used_qty, " &
+            "SUM(x.this_qty) AS this_qty FROM (SELECT dd.herb_id, IF(d.doc_id = " & sQuote(psLastStkTakeID) & ", dd.docDtl_qty, 0) AS last_qty, " &
+            "IF(d.doc_type = 'SI', dd.docDtl_qty, 0) AS in_qty, IF(d.doc_type = 'SS', dd.docDtl_qty, 0) AS out_qty, IF(d.doc_type = 'SA', dd.docDtl_qty, 0) AS adj_qty, " &
+            "0 AS used_qty, IF(d.doc_id = " & sQuote(psThisStkTakeID) & ", dd.docDtl_qty, 0) AS this_qty FROM stock_doc d JOIN stock_doc_detail dd ON dd.doc_id = d.doc_id " &
+            "WHERE " & sFilter("d.location_id", psLocationId) & " AND (d.doc_type = 'ST' AND d.doc_id IN (" & sQuote(psLastStkTakeID) & ", " & sQuote(psThisStkTakeID) & ") OR " &
+            "d.doc_type IN ('SI', 'SS', 'SA') AND d.doc_dt > " & sQuote(psLastStkTakeDT) & " AND d.doc_dt <= " & sQuote(psThisStkTakeDT) & ") UNION ALL SELECT pd.herb_id, 0, 0, 0, 0, pd.presDtl_qty * p.pres_day, 0 " &
+            "FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id JOIN registration r ON r.reg_id = p.reg_id WHERE " &
+            sFilter("r.location_id", psLocationId) & " AND r.reg_date > " & sQuote(psLastStkTakeDT) & " AND r.reg_date <= " & sQuote(psThisStkTakeDT) & ") x GROUP BY x.herb_id) t " &
+            "JOIN herb h ON h.herb_id = t.item_id WHERE " & sFilter("h.herb_id", psItemId) & " ORDER BY h.herb_id"
     End Function
+    ''' <summary>
+    ''' The prescription lines that have a batch number (presDtl_batch_no): psBatchNo narrows to one batch,
+    ''' psConsultNo to one consultation (registration.reg_no); psItemEngName picks herb_name_en.
+    ''' </summary>
     Public Function fetchBatchHist(ByVal psConsultNo As String, ByVal psBatchNo As String, ByVal psItemEngName As String) As String
-        Return ""
+        Return "SELECT r.reg_no, r.reg_id, r.reg_date, r.pat_id, r.staff_id, r.location_id, pd.pres_id, pd.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) &
+            " AS herb_name_en, pd.presDtl_batch_no, pd.presDtl_qty * p.pres_day AS used_qty FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id " &
+            "JOIN registration r ON r.reg_id = p.reg_id JOIN herb h ON h.herb_id = pd.herb_id WHERE pd.presDtl_batch_no <> '' AND " & sFilter("r.reg_no", psConsultNo) &
+            " AND " & sFilter("pd.presDtl_batch_no", psBatchNo) & " ORDER BY r.reg_date, pd.pres_id, pd.presDtl_order"
     End Function
 #End Region
 #Region "Salary, discounts, vouchers and packages"
+    ' Private helper of this region: the FROM part of fetchAmount and fetchDisctAmt.
+    Private Function sMonthPayments(ByVal psYear As String, ByVal psMonth As String) As String
+        Return "FROM payment pa JOIN registration r ON r.reg_id = pa.reg_id JOIN staff st ON st.staff_id = r.staff_id WHERE pa.pay_void = 0 AND " &
+            sFilter("YEAR(pa.pay_date)", psYear) & " AND " & sFilter("MONTH(pa.pay_date)", psMonth) & " GROUP BY st.staff_id ORDER BY st.staff_id"
+    End Function
     Public Function fetchSalary() As String
-        Return ""
+        Return "SELECT staff_id, staff_name_tc, staff_name_sc, staff_name_en, staff_cmp_code, staff_basic_salary, staff_commission_rate FROM staff ORDER BY staff_id"
     End Function
     Public Function fetchBasicSalary() As String
-        Return ""
+        Return "SELECT staff_id, staff_basic_salary FROM staff ORDER BY staff_id"
     End Function
+    ''' <summary>
+    ''' Each practitioner's total pay_amount of the month's payments (voided ones left out).
+    ''' </summary>
     Public Function fetchAmount(ByVal psYear As String, ByVal psMonth As String) As String
-        Return ""
+        Return "SELECT st.staff_id, st.staff_name_tc, st.staff_name_en, SUM(pa.pay_amount) AS pay_amount " & sMonthPayments(psYear, psMonth)
     End Function
+    ''' <summary>
+    ''' Each practitioner's total pay_discount of the month's payments (voided ones left out).
+    ''' </summary>
     Public Function fetchDisctAmt(ByVal psYear As String, ByVal psMonth As String) As String
-        Return ""
+        Return "SELECT st.staff_id, st.staff_name_tc, st.staff_name_en, SUM(pa.pay_discount) AS pay_discount " & sMonthPayments(psYear, psMonth)
     End Function
+    ''' <summary>
+    ''' The vouchers of the registrations from psFrom to psTo (dates, inclusive; empty: open), of the
+    ''' practitioner sStaffID, the patient psPatID and the location psLocationId.
+    ''' </summary>
     Public Function fetchVoucher(ByVal psFrom As String, ByVal psTo As String, ByVal sStaffID As String, ByVal psPatID As String, ByVal psLocationId As String) As String
-        Return ""
+        Return "SELECT v.voucher_id, v.voucher_amt, r.reg_id, r.reg_no, r.reg_date, r.pat_id, r.staff_id, IFNULL(st.staff_name_tc, '') AS staff_name_tc, " &
+            "IFNULL(st.staff_name_en, '') AS staff_name_en, r.location_id, IFNULL(l.location_name, '') AS location_name FROM voucher v JOIN registration r ON r.reg_id = v.reg_id " &
+            "LEFT JOIN staff st ON st.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id WHERE (" & sQuote(psFrom) & " = '' OR DATE(r.reg_date) >= " &
+            sQuote(psFrom) & ") AND (" & sQuote(psTo) & " = '' OR DATE(r.reg_date) <= " & sQuote(psTo) & ") AND " & sFilter("r.staff_id", sStaffID) & " AND " &
+            sFilter("r.pat_id", psPatID) & " AND " & sFilter("r.location_id", psLocationId) & " ORDER BY r.reg_date, v.voucher_id"
     End Function
+    ''' <summary>
+    ''' The patient packages bought in the month (patpack_dt) named psType, at psLocationId, of
+    ''' psPat_id. pbMode True: one row a package; False: one row a package name with the count of
+    ''' packages (pack_count) and the sums of patpack_amt, patpack_times and patpack_used.
+    ''' </summary>
     Public Function fetchPackage(ByVal psYear As String, ByVal psMonth As String, ByVal psType As String, ByVal pbMode As Boolean, ByVal psLocationId As String, ByVal psPat_id As String) As String
-        Return ""
+        Dim sWhere As String = " FROM patient_package pp LEFT JOIN location l ON l.location_id = pp.location_id WHERE " & sFilter("YEAR(pp.patpack_dt)", psYear) & " AND " &
+            sFilter("MONTH(pp.patpack_dt)", psMonth) & " AND " & sFilter("pp.patpack_pack_name", psType) & " AND " & sFilter("pp.location_id", psLocationId) & " AND " & sFilter("pp.pat_id", psPat_id)
+        If pbMode Then Return "SELECT pp.*, pp.patpack_times - pp.patpack_used AS patpack_left, IFNULL(l.location_name, '') AS location_name" & sWhere & " ORDER BY pp.patpack_dt, pp.patpack_id"
+        Return "SELECT pp.patpack_pack_name, COUNT(*) AS pack_count, SUM(pp.patpack_amt) AS patpack_amt, SUM(pp.patpack_times) AS patpack_times, " &
+            "SUM(pp.patpack_used) AS patpack_used" & sWhere & " GROUP BY pp.patpack_pack_name ORDER BY pp.patpack_pack_name"
     End Function
 #End Region
 End Class
