@@ -39,11 +39,24 @@ Public Class clsSQL
         End Select
     End Function
     ''' <summary>
-    ''' psColumn decrypted in SQL with psKey; with an empty key the column as stored.
+    ''' psColumn decrypted in SQL with psKey, '' where it does not decrypt; with an empty key the
+    ''' column as stored.
     ''' </summary>
     Private Function sDecrypt(ByVal psColumn As String, ByVal psKey As String) As String
         If psKey = "" Then Return psColumn
-        Return "CAST(AES_DECRYPT(FROM_BASE64(" & psColumn & "), " & sQuote(psKey) & ") AS CHAR)"
+        Return "IFNULL(CAST(AES_DECRYPT(FROM_BASE64(" & psColumn & "), " & sQuote(psKey) & ") AS CHAR), '')"
+    End Function
+    ''' <summary>
+    ''' psColumn from psFrom to psTo, both included; an empty bound leaves that end open.
+    ''' </summary>
+    Private Function sPeriod(ByVal psColumn As String, ByVal psFrom As String, ByVal psTo As String) As String
+        Return "(" & sQuote(psFrom) & " = '' OR " & psColumn & " >= " & sQuote(psFrom) & ") AND (" & sQuote(psTo) & " = '' OR " & psColumn & " <= " & sQuote(psTo) & ")"
+    End Function
+    ''' <summary>
+    ''' The date psColumn in the month psMonth of the year psYear (each empty: all).
+    ''' </summary>
+    Private Function sMonth(ByVal psColumn As String, ByVal psYear As String, ByVal psMonth As String) As String
+        Return sFilter("YEAR(" & psColumn & ")", psYear) & " AND " & sFilter("MONTH(" & psColumn & ")", psMonth)
     End Function
     ''' <summary>
     ''' The English item name that psItemEngName picks from herb h: "py" the pinyin name, any other
@@ -52,6 +65,16 @@ Public Class clsSQL
     Private Function sItemEngName(ByVal psItemEngName As String) As String
         If psItemEngName = "py" Then Return "h.herb_name_en_py"
         Return "h.herb_name_en_lt"
+    End Function
+    ''' <summary>
+    ''' The columns of patient p and registration r, and psMoreCols, with their FROM: both names
+    ''' decrypted with psKey (as stored when it is empty), and the practitioner's name of language piPrintLang.
+    ''' </summary>
+    Private Function sRegPat(ByVal psKey As String, ByVal piPrintLang As Integer, Optional ByVal psMoreCols As String = "") As String
+        Return "p.pat_id, " & sDecrypt("p.pat_chi_name", psKey) & " AS pat_chi_name, " & sDecrypt("p.pat_eng_name", psKey) &
+            " AS pat_eng_name, p.pat_sex, p.pat_dob, p.pat_tel, p.pat_address, r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, r.staff_id, " &
+            sLangCol("s.staff_name", piPrintLang) & " AS staff_name, s.staff_cmp_code, l.location_name" & psMoreCols & " FROM registration r JOIN patient p ON p.pat_id = r.pat_id " &
+            "LEFT JOIN staff s ON s.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id"
     End Function
 #End Region
 #Region "Report pickers and settings"
@@ -127,19 +150,15 @@ Public Class clsSQL
     ''' The label fields of patient psPatID, names decrypted with psEncryptKey.
     ''' </summary>
     Public Function report_getPatLabelData(ByVal psPatID As String, ByVal psEncryptKey As String) As String
-        Return "SELECT pat_id, COALESCE(" & sDecrypt("pat_chi_name", psEncryptKey) & ", '') AS pat_chi_name, COALESCE(" &
-            sDecrypt("pat_eng_name", psEncryptKey) & ", '') AS pat_eng_name, pat_sex, pat_dob, pat_tel FROM patient WHERE pat_id = " & sQuote(psPatID)
+        Return "SELECT pat_id, " & sDecrypt("pat_chi_name", psEncryptKey) & " AS pat_chi_name, " &
+            sDecrypt("pat_eng_name", psEncryptKey) & " AS pat_eng_name, pat_sex, pat_dob, pat_tel FROM patient WHERE pat_id = " & sQuote(psPatID)
     End Function
     ''' <summary>
     ''' The patient of registration regID, names decrypted with psEncrypt; patID "" takes the
     ''' registration's patient whoever it is. staff_name is the practitioner's name in piPrintLang.
     ''' </summary>
     Public Function report_fetchPatInfo(ByVal patID As String, ByVal regID As String, ByVal psEncrypt As String, ByVal piPrintLang As Integer) As String
-        Return "SELECT p.pat_id, COALESCE(" & sDecrypt("p.pat_chi_name", psEncrypt) & ", '') AS pat_chi_name, COALESCE(" &
-            sDecrypt("p.pat_eng_name", psEncrypt) & ", '') AS pat_eng_name, p.pat_sex, p.pat_dob, p.pat_tel, p.pat_address, " &
-            "r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, s." & sLangCol("staff_name", piPrintLang) & " AS staff_name, s.staff_cmp_code, " &
-            "l.location_name FROM registration r JOIN patient p ON p.pat_id = r.pat_id LEFT JOIN staff s ON s.staff_id = r.staff_id " &
-            "LEFT JOIN location l ON l.location_id = r.location_id WHERE r.reg_id = " & sQuote(regID) & " AND " & sFilter("p.pat_id", patID)
+        Return "SELECT " & sRegPat(psEncrypt, piPrintLang) & " WHERE r.reg_id = " & sQuote(regID) & " AND " & sFilter("p.pat_id", patID)
     End Function
     Public Function report_fetchAllergy(ByVal psPatID As String) As String
         Return "SELECT patAllergy_herb FROM patient_allergy WHERE pat_id = " & sQuote(psPatID) & " ORDER BY patAllergy_herb"
@@ -190,16 +209,6 @@ Public Class clsSQL
     End Function
 #End Region
 #Region "Prescriptions, dispensing, receipts and case notes"
-    ''' <summary>
-    ''' The columns of patient p and registration r, and psMoreCols, with their FROM: both names
-    ''' decrypted with psKey ('' when none), and the practitioner's name of language piPrintLang.
-    ''' </summary>
-    Private Function sRegPat(ByVal psKey As String, ByVal piPrintLang As Integer, Optional ByVal psMoreCols As String = "") As String
-        Return "p.pat_id, IFNULL(" & sDecrypt("p.pat_chi_name", psKey) & ", '') AS pat_chi_name, IFNULL(" & sDecrypt("p.pat_eng_name", psKey) &
-            ", '') AS pat_eng_name, p.pat_sex, p.pat_dob, p.pat_tel, p.pat_address, r.reg_id, r.reg_no, r.reg_date, r.reg_diagnosis, r.staff_id, " &
-            sLangCol("s.staff_name", piPrintLang) & " AS staff_name, s.staff_cmp_code, l.location_name" & psMoreCols & " FROM registration r JOIN patient p ON p.pat_id = r.pat_id " &
-            "LEFT JOIN staff s ON s.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id"
-    End Function
     ''' <summary>
     ''' The prescriptions p of registrations r up to WHERE: pres_day as text for the dosage sentence,
     ''' empty pres_regCode and pres_herb for the fill methods.
@@ -352,8 +361,8 @@ Public Class clsSQL
     ''' marked by pay_void, only with pbShowVoid. psEncryptKey decrypts the names; a name that does not decrypt gives ''.
     ''' </summary>
     Public Function report_fetchDialyIncomeDetailDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String, ByVal psPayId As String, ByVal psPatId As String, ByVal psCustomize As String) As String
-        Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, IFNULL(" & sDecrypt("pt.pat_chi_name", psEncryptKey) & ", '') AS pat_chi_name, IFNULL(" &
-            sDecrypt("pt.pat_eng_name", psEncryptKey) & ", '') AS pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_customize, p.pay_void," &
+        Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, " & sDecrypt("pt.pat_chi_name", psEncryptKey) & " AS pat_chi_name, " &
+            sDecrypt("pt.pat_eng_name", psEncryptKey) & " AS pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_customize, p.pay_void," &
             " p.pay_method, p.pay_amount" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
             sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
             " AND " & sFilter("p.pay_id", psPayId) & " AND " & sFilter("r.pat_id", psPatId) & " AND " & sFilter("p.pay_customize", psCustomize) &
@@ -365,7 +374,7 @@ Public Class clsSQL
     ''' never summed with the others.
     ''' </summary>
     Public Function report_fetchDailyPaymentMethodSummary(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String) As String
-        Dim sName As String = "IFNULL(" & sDecrypt("pt.pat_chi_name", psEncryptKey) & ", '')"
+        Dim sName As String = sDecrypt("pt.pat_chi_name", psEncryptKey)
         Return "SELECT p.pay_method, p.pay_void, COUNT(*) AS pay_count, SUM(p.pay_amount) AS pay_amount, GROUP_CONCAT(DISTINCT " & sName &
             " ORDER BY " & sName & " SEPARATOR ', ') AS pat_names" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) &
             " AND " & sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
@@ -380,8 +389,7 @@ Public Class clsSQL
     Public Function report_fetchPeriodDialyRecord(ByVal psCMPCode As String, ByVal psFromDate As String, ByVal psToDate As String, ByVal psLocationId As String, ByVal psPayMethod As String, ByVal pbShowVoid As Boolean, ByVal psHerbFilter As String, ByVal psConsultFilter As String, ByVal psCureFilter As String, ByVal psInspectFilter As String) As String
         Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, s.staff_cmp_code, p.location_id, p.pay_method, p.pay_void, p.pay_consult_fee," &
             " p.pay_herb_fee, p.pay_cure_fee, p.pay_inspect_fee, p.pay_discount, p.pay_amount, p.pay_customize" & sIncomeFrom() & sVoid(pbShowVoid) &
-            " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND (" & sQuote(psFromDate) & " = '' OR DATE(p.pay_date) >= " & sQuote(psFromDate) &
-            ") AND (" & sQuote(psToDate) & " = '' OR DATE(p.pay_date) <= " & sQuote(psToDate) & ") AND " & sFilter("p.location_id", psLocationId) &
+            " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sPeriod("DATE(p.pay_date)", psFromDate, psToDate) & " AND " & sFilter("p.location_id", psLocationId) &
             " AND " & sFilter("p.pay_method", psPayMethod) & " AND " & sCharges(psHerbFilter, "p.pay_herb_fee") & " AND " &
             sCharges(psConsultFilter, "p.pay_consult_fee") & " AND " & sCharges(psCureFilter, "p.pay_cure_fee") & " AND " &
             sCharges(psInspectFilter, "p.pay_inspect_fee") & " ORDER BY p.pay_date, p.pay_id"
@@ -394,7 +402,7 @@ Public Class clsSQL
         Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, COUNT(*) AS pay_count, SUM(p.pay_consult_fee) AS pay_consult_fee, SUM(p.pay_herb_fee) AS pay_herb_fee," &
             " SUM(p.pay_cure_fee) AS pay_cure_fee, SUM(p.pay_inspect_fee) AS pay_inspect_fee, SUM(p.pay_discount) AS pay_discount," &
             " SUM(p.pay_amount) AS pay_amount" & sIncomeFrom() & "p.pay_void = 0 AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
-            sFilter("YEAR(p.pay_date)", psYear) & " AND " & sFilter("MONTH(p.pay_date)", psMonth) & " AND " & sFilter("p.location_id", psLocationId) &
+            sMonth("p.pay_date", psYear, psMonth) & " AND " & sFilter("p.location_id", psLocationId) &
             " GROUP BY pay_day ORDER BY pay_day"
     End Function
     ''' <summary>
@@ -404,7 +412,7 @@ Public Class clsSQL
     Public Function report_fetchMonthlyIncomeOverviewlDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psYear As String, ByVal psMonth As String) As String
         Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, p.pay_id, s.staff_cmp_code, p.location_id, p.pay_void, p.pay_method, p.pay_amount" & sIncomeFrom() &
             sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sFilter("p.location_id", psLocationID) & " AND " &
-            sFilter("YEAR(p.pay_date)", psYear) & " AND " & sFilter("MONTH(p.pay_date)", psMonth) & " ORDER BY pay_day, p.pay_id"
+            sMonth("p.pay_date", psYear, psMonth) & " ORDER BY pay_day, p.pay_id"
     End Function
     ''' <summary>
     ''' The overview of the day psDtFilter: a row per practitioner with pay_count, pat_count and the sums of the fees,
@@ -441,7 +449,7 @@ Public Class clsSQL
     Private Function sUsage(ByVal psFrom As String, ByVal psTo As String, ByVal psLocationId As String, ByVal pbShowNotAtSite As Boolean) As String
         Return "FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id JOIN registration r ON r.reg_id = p.reg_id " &
             "JOIN herb h ON h.herb_id = pd.herb_id JOIN staff st ON st.staff_id = r.staff_id " &
-            "WHERE (" & sQuote(psFrom) & " = '' OR DATE(r.reg_date) >= " & sQuote(psFrom) & ") AND (" & sQuote(psTo) & " = '' OR DATE(r.reg_date) <= " & sQuote(psTo) & ") AND " &
+            "WHERE " & sPeriod("DATE(r.reg_date)", psFrom, psTo) & " AND " &
             sFilter("r.location_id", psLocationId) & " AND (" & sFlag(pbShowNotAtSite) & " = 1 OR EXISTS (SELECT 1 FROM stock s WHERE s.herb_id = pd.herb_id AND s.location_id = r.location_id))"
     End Function
     ''' <summary>
@@ -471,7 +479,7 @@ Public Class clsSQL
     Public Function fetchHerbCost(ByVal psYear As String, ByVal psMonth As String, ByVal psLocationId As String, ByVal psItemId As String) As String
         Return "SELECT h.herb_id, h.herb_name_tc, h.herb_name_en_lt, h.herb_name_en_py, h.herb_pres_unit_tc, h.herb_pres_unit_en, h.herb_cost, " &
             "SUM(pd.presDtl_qty * p.pres_day) AS used_qty, SUM(pd.presDtl_qty * p.pres_day) * h.herb_cost AS total_cost " & sUsage("", "", psLocationId, True) &
-            " AND " & sFilter("YEAR(r.reg_date)", psYear) & " AND " & sFilter("MONTH(r.reg_date)", psMonth) & " AND " & sFilter("h.herb_id", psItemId) &
+            " AND " & sMonth("r.reg_date", psYear, psMonth) & " AND " & sFilter("h.herb_id", psItemId) &
             " GROUP BY h.herb_id ORDER BY h.herb_id"
     End Function
     ''' <summary>
@@ -570,7 +578,7 @@ Public Class clsSQL
     ' Private helper of this region: the FROM part of fetchAmount and fetchDisctAmt.
     Private Function sMonthPayments(ByVal psYear As String, ByVal psMonth As String) As String
         Return "FROM payment pa JOIN registration r ON r.reg_id = pa.reg_id JOIN staff st ON st.staff_id = r.staff_id WHERE pa.pay_void = 0 AND " &
-            sFilter("YEAR(pa.pay_date)", psYear) & " AND " & sFilter("MONTH(pa.pay_date)", psMonth) & " GROUP BY st.staff_id ORDER BY st.staff_id"
+            sMonth("pa.pay_date", psYear, psMonth) & " GROUP BY st.staff_id ORDER BY st.staff_id"
     End Function
     Public Function fetchSalary() As String
         Return "SELECT staff_id, staff_name_tc, staff_name_sc, staff_name_en, staff_cmp_code, staff_basic_salary, staff_commission_rate FROM staff ORDER BY staff_id"
@@ -597,8 +605,7 @@ Public Class clsSQL
     Public Function fetchVoucher(ByVal psFrom As String, ByVal psTo As String, ByVal sStaffID As String, ByVal psPatID As String, ByVal psLocationId As String) As String
         Return "SELECT v.voucher_id, v.voucher_amt, r.reg_id, r.reg_no, r.reg_date, r.pat_id, r.staff_id, IFNULL(st.staff_name_tc, '') AS staff_name_tc, " &
             "IFNULL(st.staff_name_en, '') AS staff_name_en, r.location_id, IFNULL(l.location_name, '') AS location_name FROM voucher v JOIN registration r ON r.reg_id = v.reg_id " &
-            "LEFT JOIN staff st ON st.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id WHERE (" & sQuote(psFrom) & " = '' OR DATE(r.reg_date) >= " &
-            sQuote(psFrom) & ") AND (" & sQuote(psTo) & " = '' OR DATE(r.reg_date) <= " & sQuote(psTo) & ") AND " & sFilter("r.staff_id", sStaffID) & " AND " &
+            "LEFT JOIN staff st ON st.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id WHERE " & sPeriod("DATE(r.reg_date)", psFrom, psTo) & " AND " & sFilter("r.staff_id", sStaffID) & " AND " &
             sFilter("r.pat_id", psPatID) & " AND " & sFilter("r.location_id", psLocationId) & " ORDER BY r.reg_date, v.voucher_id"
     End Function
     ''' <summary>
@@ -607,8 +614,7 @@ Public Class clsSQL
     ''' packages (pack_count) and the sums of patpack_amt, patpack_times and patpack_used.
     ''' </summary>
     Public Function fetchPackage(ByVal psYear As String, ByVal psMonth As String, ByVal psType As String, ByVal pbMode As Boolean, ByVal psLocationId As String, ByVal psPat_id As String) As String
-        Dim sWhere As String = " FROM patient_package pp LEFT JOIN location l ON l.location_id = pp.location_id WHERE " & sFilter("YEAR(pp.patpack_dt)", psYear) & " AND " &
-            sFilter("MONTH(pp.patpack_dt)", psMonth) & " AND " & sFilter("pp.patpack_pack_name", psType) & " AND " & sFilter("pp.location_id", psLocationId) & " AND " & sFilter("pp.pat_id", psPat_id)
+        Dim sWhere As String = " FROM patient_package pp LEFT JOIN location l ON l.location_id = pp.location_id WHERE " & sMonth("pp.patpack_dt", psYear, psMonth) & " AND " & sFilter("pp.patpack_pack_name", psType) & " AND " & sFilter("pp.location_id", psLocationId) & " AND " & sFilter("pp.pat_id", psPat_id)
         If pbMode Then Return "SELECT pp.*, pp.patpack_times - pp.patpack_used AS patpack_left, IFNULL(l.location_name, '') AS location_name" & sWhere & " ORDER BY pp.patpack_dt, pp.patpack_id"
         Return "SELECT pp.patpack_pack_name, COUNT(*) AS pack_count, SUM(pp.patpack_amt) AS patpack_amt, SUM(pp.patpack_times) AS patpack_times, " &
             "SUM(pp.patpack_used) AS patpack_used" & sWhere & " GROUP BY pp.patpack_pack_name ORDER BY pp.patpack_pack_name"
