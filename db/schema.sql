@@ -43,8 +43,8 @@ CREATE TABLE acup_method (acupMethod_chi_name VARCHAR(50) NOT NULL DEFAULT '', a
 CREATE TABLE acup_position (acupPos_chi_name VARCHAR(50) NOT NULL DEFAULT '', acupPos_eng_name VARCHAR(50) NOT NULL DEFAULT '');
 CREATE TABLE massage (reg_id VARCHAR(10), massage_remark VARCHAR(200) NOT NULL DEFAULT '');
 
--- An item: a herb, or a combo (herb_combo 1) whose herbs are in herb_combo_detail. herb_ratio: plain grams
--- in one concentrated gram.
+-- An item: a herb, or a combo whose herbs are in herb_combo_detail. herb_ratio: plain grams in one
+-- concentrated gram.
 CREATE TABLE herb (herb_id VARCHAR(10) PRIMARY KEY, herb_name_tc VARCHAR(50) NOT NULL DEFAULT '',
   herb_name_sc VARCHAR(50) NOT NULL DEFAULT '', herb_name_en_lt VARCHAR(80) NOT NULL DEFAULT '',
   herb_name_en_py VARCHAR(80) NOT NULL DEFAULT '', herb_brand VARCHAR(30) NOT NULL DEFAULT '',
@@ -52,7 +52,7 @@ CREATE TABLE herb (herb_id VARCHAR(10) PRIMARY KEY, herb_name_tc VARCHAR(50) NOT
   herb_pres_unit_tc VARCHAR(10) NOT NULL DEFAULT '', herb_pres_unit_sc VARCHAR(10) NOT NULL DEFAULT '',
   herb_pres_unit_en VARCHAR(10) NOT NULL DEFAULT '', herb_ratio DECIMAL(6,2) NOT NULL DEFAULT 1,
   herb_min_qty DECIMAL(10,2) NOT NULL DEFAULT 0, herb_cost DECIMAL(10,2) NOT NULL DEFAULT 0,
-  herb_status INT NOT NULL DEFAULT 1, herb_combo INT NOT NULL DEFAULT 0);
+  herb_status INT NOT NULL DEFAULT 1);
 -- herbComboDtl_herb_amt of the herb (in its own unit) in herbComboDtl_combo_amt of the combo (in the combo's unit).
 CREATE TABLE herb_combo_detail (herb_id VARCHAR(10), herbComboDtl_order INT NOT NULL DEFAULT 0, herbComboDtl_herb_id VARCHAR(10),
   herbComboDtl_herb_amt DECIMAL(8,2) NOT NULL DEFAULT 0, herbComboDtl_combo_amt DECIMAL(8,2) NOT NULL DEFAULT 1);

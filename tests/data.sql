@@ -10,10 +10,10 @@ INSERT INTO patient VALUES ('P1', TO_BASE64(AES_ENCRYPT('陳大文', 'tcma')), T
 INSERT INTO patient_allergy VALUES ('P1', '麻黃'), ('P1', '附子');
 INSERT INTO registration VALUES ('R1', 'C0001', 'P1', 'S1', 'L1', '2026-12-01 10:00', '感冒'),
   ('R2', 'C0002', 'P2', 'S2', 'L2', '2026-12-01 15:00', '咳嗽'), ('R3', 'C0003', 'P1', 'S1', 'L1', '2026-11-15 11:00', '失眠');
-INSERT INTO herb VALUES ('H1', '熟地黃', '熟地黄', 'Radix Rehmanniae Praeparata', 'Shu Di Huang', 'BrandA', '單味', 'HK-1', '克', '克', 'g', 5, 100, 0.5, 1, 0),
-  ('H2', '當歸', '当归', 'Radix Angelicae Sinensis', 'Dang Gui', 'BrandA', '單味', '', '克', '克', 'g', 4, 50, 0.8, 1, 0),
-  ('C1', '六味地黃丸', '六味地黄丸', 'Liu Wei Di Huang Wan', 'Liu Wei Di Huang Wan', 'BrandB', '複方', 'HK-9', '克(濃)', '克(浓)', 'g(Conc.)', 5, 10, 2, 1, 1),
-  ('H3', '舊藥', '旧药', 'Old Herb', 'Jiu Yao', 'BrandB', '單味', '', '克', '克', 'g', 1, 0, 0.1, 0, 0);
+INSERT INTO herb VALUES ('H1', '熟地黃', '熟地黄', 'Radix Rehmanniae Praeparata', 'Shu Di Huang', 'BrandA', '單味', 'HK-1', '克', '克', 'g', 5, 100, 0.5, 1),
+  ('H2', '當歸', '当归', 'Radix Angelicae Sinensis', 'Dang Gui', 'BrandA', '單味', '', '克', '克', 'g', 4, 50, 0.8, 1),
+  ('C1', '六味地黃丸', '六味地黄丸', 'Liu Wei Di Huang Wan', 'Liu Wei Di Huang Wan', 'BrandB', '複方', 'HK-9', '克(濃)', '克(浓)', 'g(Conc.)', 5, 10, 2, 1),
+  ('H3', '舊藥', '旧药', 'Old Herb', 'Jiu Yao', 'BrandB', '單味', '', '克', '克', 'g', 1, 0, 0.1, 0);
 INSERT INTO herb_combo_detail VALUES ('C1', 1, 'H1', 3, 25), ('C1', 2, 'H2', 2, 25);
 INSERT INTO stock VALUES ('H1', 'L1', 80), ('H2', 'L1', 500), ('C1', 'L1', 40), ('H1', 'L2', 5);
 INSERT INTO payment VALUES ('PAY1', 'R1', 'L1', '2026-12-01 10:30', '現金', 0, 150, 200, 0, 0, 20, 330, ''),
