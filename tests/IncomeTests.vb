@@ -6,7 +6,7 @@ Public Class IncomeTests
     Private ReadOnly report As New clsReport("tc", 0)
 
     Private Function Rows(db As clsDB, ParamArray columns() As String) As String
-        Return String.Join(",", From row As DataRow In db.DataTable.Rows Select String.Join(" ", If(columns.Length = 0, {"pay_id"}, columns).Select(Function(column) row(column))))
+        Return DataText.Rows(db.DataTable, If(columns.Length = 0, {"pay_id"}, columns))
     End Function
 
     <Fact>

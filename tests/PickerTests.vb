@@ -3,23 +3,19 @@ Imports DLL_Report
 Imports Xunit
 
 Public Class PickerTests
-    Private Function Column(ByVal dv As DataView, ByVal sColumn As String) As String
-        Return String.Join(",", From r As DataRowView In dv Select sValue = r(sColumn).ToString)
-    End Function
-
     <Fact>
     Public Sub PickersListTheAllRowThenTheDatabaseRows()
         Dim rpt As New clsReport("en", 0)
-        Assert.Equal("0,L1,L2", Column(rpt.dvLocation(), "location_id"))
-        Assert.Equal("All,總店,分店", Column(rpt.dvLocation(), "location_name"))
-        Assert.Equal(",CMP001", Column(rpt.dvCMP(), "staff_cmp_code"))
-        Assert.Equal("全部,普通,長者", Column(rpt.dvPayGrp(), "payGrp_item_name"))
-        Assert.Equal("普通,長者", Column(rpt.fetchPayGrp(), "payGrp_item_name"))
-        Assert.Equal("All,針灸十次", Column(rpt.dvType("2026-12-20"), "patpack_pack_name"))
-        Assert.Equal("全部,推拿五次", Column(rpt.readPackage("2026-11-01"), "patpack_pack_name"))
-        Assert.Equal("All,八達通,現金", Column(rpt.readPaymentMethod("2026-12-01"), "pay_Method"))
-        Assert.Contains("BrandA", Column(rpt.fetchCMBBrand(), "herb_brand"))
-        Assert.Equal("單味", Column(rpt.fetchCMBType("BrandA"), "herb_type"))
+        Assert.Equal("0,L1,L2", Rows(rpt.dvLocation().ToTable(), "location_id"))
+        Assert.Equal("All,總店,分店", Rows(rpt.dvLocation().ToTable(), "location_name"))
+        Assert.Equal(",CMP001", Rows(rpt.dvCMP().ToTable(), "staff_cmp_code"))
+        Assert.Equal("全部,普通,長者", Rows(rpt.dvPayGrp().ToTable(), "payGrp_item_name"))
+        Assert.Equal("普通,長者", Rows(rpt.fetchPayGrp().ToTable(), "payGrp_item_name"))
+        Assert.Equal("All,針灸十次", Rows(rpt.dvType("2026-12-20").ToTable(), "patpack_pack_name"))
+        Assert.Equal("全部,推拿五次", Rows(rpt.readPackage("2026-11-01").ToTable(), "patpack_pack_name"))
+        Assert.Equal("All,八達通,現金", Rows(rpt.readPaymentMethod("2026-12-01").ToTable(), "pay_Method"))
+        Assert.Contains("BrandA", Rows(rpt.fetchCMBBrand().ToTable(), "herb_brand"))
+        Assert.Equal("單味", Rows(rpt.fetchCMBType("BrandA").ToTable(), "herb_type"))
         Assert.Equal("2027-01-02", rpt.fetchMaxDt())
         Assert.Equal("2025-12-31", rpt.fetchMinDt())
     End Sub
