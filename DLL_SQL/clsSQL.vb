@@ -26,6 +26,12 @@ Public Class clsSQL
         Return "(" & sQuote(psValue) & " = '' OR " & psColumn & " = " & sQuote(psValue) & ")"
     End Function
     ''' <summary>
+    ''' sFilter on a location column, where "0" (the "all" row of clsReport.dvLocation) means all as "" does.
+    ''' </summary>
+    Private Function sLocation(ByVal psColumn As String, ByVal psLocationId As String) As String
+        Return sFilter(psColumn, If(psLocationId = "0", "", psLocationId))
+    End Function
+    ''' <summary>
     ''' The column of a print language: psColumn with _sc for 1, _en for 2 and 3, _tc for any other.
     ''' </summary>
     Private Function sLangCol(ByVal psColumn As String, ByVal piPrintLang As Integer) As String
@@ -258,7 +264,7 @@ Public Class clsSQL
     Public Function report_fetchDispList(ByVal psRegID As String, ByVal psDispNo As String) As String
         Return "SELECT ds.disp_id, ds.disp_no, ds.disp_dt, ds.pres_id, pr.pres_day, pr.pres_time, pr.pres_pack, pr.pres_pack_unit, pr.pres_usage, pr.pres_use, " &
             sRegPat("", 0) & " JOIN dispense ds ON ds.reg_id = r.reg_id JOIN prescription pr ON pr.pres_id = ds.pres_id WHERE r.reg_id = " & sQuote(psRegID) &
-            " AND " & sFilter("ds.disp_no", psDispNo) & " ORDER BY ds.disp_no"
+            " AND " & sFilter("ds.disp_no", psDispNo) & " ORDER BY ds.disp_no, ds.disp_id"
     End Function
     ''' <summary>
     ''' The items given in dispensing psDispID (psDispNo narrows to one number): total quantity =
@@ -352,7 +358,7 @@ Public Class clsSQL
         Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, pt.pat_chi_name, pt.pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_method," &
             " p.pay_consult_fee, p.pay_herb_fee, p.pay_cure_fee, p.pay_inspect_fee, p.pay_discount, p.pay_amount, p.pay_customize" & sIncomeFrom() &
             "p.pay_void = 0 AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " &
-            sFilter("p.location_id", psLocationId) & " AND " & sFilter("p.pay_method", psMethod) & " ORDER BY p.pay_date, p.pay_id"
+            sLocation("p.location_id", psLocationId) & " AND " & sFilter("p.pay_method", psMethod) & " ORDER BY p.pay_date, p.pay_id"
     End Function
     ''' <summary>
     ''' The flat rows that the day's cross-tab pivots: a row per payment (pay_id, with its patient and practitioner),
@@ -364,20 +370,21 @@ Public Class clsSQL
         Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, " & sDecrypt("pt.pat_chi_name", psEncryptKey) & " AS pat_chi_name, " &
             sDecrypt("pt.pat_eng_name", psEncryptKey) & " AS pat_eng_name, s.staff_cmp_code, p.location_id, p.pay_customize, p.pay_void," &
             " p.pay_method, p.pay_amount" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
-            sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
+            sLocation("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
             " AND " & sFilter("p.pay_id", psPayId) & " AND " & sFilter("r.pat_id", psPatId) & " AND " & sFilter("p.pay_customize", psCustomize) &
             " ORDER BY p.pay_date, p.pay_id"
     End Function
     ''' <summary>
     ''' The day's totals per payment method: pay_count and pay_amount, and in pat_names the names of the patients who
-    ''' paid so, decrypted with psEncryptKey. With pbShowVoid the voided payments come as rows of their own (pay_void 1),
+    ''' paid so, decrypted with psEncryptKey (the English name where the Chinese one is blank). With pbShowVoid the voided payments come as rows of their own (pay_void 1),
     ''' never summed with the others.
     ''' </summary>
     Public Function report_fetchDailyPaymentMethodSummary(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psDate As String, ByVal psEncryptKey As String, ByVal psPayMethod As String) As String
-        Dim sName As String = sDecrypt("pt.pat_chi_name", psEncryptKey)
+        Dim sChiName As String = sDecrypt("pt.pat_chi_name", psEncryptKey)
+        Dim sName As String = "IF(" & sChiName & " = '', " & sDecrypt("pt.pat_eng_name", psEncryptKey) & ", " & sChiName & ")"
         Return "SELECT p.pay_method, p.pay_void, COUNT(*) AS pay_count, SUM(p.pay_amount) AS pay_amount, GROUP_CONCAT(DISTINCT " & sName &
             " ORDER BY " & sName & " SEPARATOR ', ') AS pat_names" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) &
-            " AND " & sFilter("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
+            " AND " & sLocation("p.location_id", psLocationID) & " AND " & sFilter("DATE(p.pay_date)", psDate) & " AND " & sFilter("p.pay_method", psPayMethod) &
             " GROUP BY p.pay_method, p.pay_void ORDER BY p.pay_method, p.pay_void"
     End Function
     ''' <summary>
@@ -389,7 +396,7 @@ Public Class clsSQL
     Public Function report_fetchPeriodDialyRecord(ByVal psCMPCode As String, ByVal psFromDate As String, ByVal psToDate As String, ByVal psLocationId As String, ByVal psPayMethod As String, ByVal pbShowVoid As Boolean, ByVal psHerbFilter As String, ByVal psConsultFilter As String, ByVal psCureFilter As String, ByVal psInspectFilter As String) As String
         Return "SELECT p.pay_id, p.pay_date, r.reg_no, pt.pat_id, s.staff_cmp_code, p.location_id, p.pay_method, p.pay_void, p.pay_consult_fee," &
             " p.pay_herb_fee, p.pay_cure_fee, p.pay_inspect_fee, p.pay_discount, p.pay_amount, p.pay_customize" & sIncomeFrom() & sVoid(pbShowVoid) &
-            " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sPeriod("DATE(p.pay_date)", psFromDate, psToDate) & " AND " & sFilter("p.location_id", psLocationId) &
+            " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sPeriod("DATE(p.pay_date)", psFromDate, psToDate) & " AND " & sLocation("p.location_id", psLocationId) &
             " AND " & sFilter("p.pay_method", psPayMethod) & " AND " & sCharges(psHerbFilter, "p.pay_herb_fee") & " AND " &
             sCharges(psConsultFilter, "p.pay_consult_fee") & " AND " & sCharges(psCureFilter, "p.pay_cure_fee") & " AND " &
             sCharges(psInspectFilter, "p.pay_inspect_fee") & " ORDER BY p.pay_date, p.pay_id"
@@ -402,7 +409,7 @@ Public Class clsSQL
         Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, COUNT(*) AS pay_count, SUM(p.pay_consult_fee) AS pay_consult_fee, SUM(p.pay_herb_fee) AS pay_herb_fee," &
             " SUM(p.pay_cure_fee) AS pay_cure_fee, SUM(p.pay_inspect_fee) AS pay_inspect_fee, SUM(p.pay_discount) AS pay_discount," &
             " SUM(p.pay_amount) AS pay_amount" & sIncomeFrom() & "p.pay_void = 0 AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " &
-            sMonth("p.pay_date", psYear, psMonth) & " AND " & sFilter("p.location_id", psLocationId) &
+            sMonth("p.pay_date", psYear, psMonth) & " AND " & sLocation("p.location_id", psLocationId) &
             " GROUP BY pay_day ORDER BY pay_day"
     End Function
     ''' <summary>
@@ -411,7 +418,7 @@ Public Class clsSQL
     ''' </summary>
     Public Function report_fetchMonthlyIncomeOverviewlDataCrossTab(ByVal psCMPCode As String, ByVal psLocationID As String, ByVal pbShowVoid As Boolean, ByVal psYear As String, ByVal psMonth As String) As String
         Return "SELECT DATE_FORMAT(p.pay_date, '%Y-%m-%d') AS pay_day, p.pay_id, s.staff_cmp_code, p.location_id, p.pay_void, p.pay_method, p.pay_amount" & sIncomeFrom() &
-            sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sFilter("p.location_id", psLocationID) & " AND " &
+            sVoid(pbShowVoid) & " AND " & sFilter("s.staff_cmp_code", psCMPCode) & " AND " & sLocation("p.location_id", psLocationID) & " AND " &
             sMonth("p.pay_date", psYear, psMonth) & " ORDER BY pay_day, p.pay_id"
     End Function
     ''' <summary>
@@ -425,7 +432,7 @@ Public Class clsSQL
             " COUNT(DISTINCT r.pat_id) AS pat_count, SUM(p.pay_consult_fee) AS pay_consult_fee, SUM(p.pay_herb_fee) AS pay_herb_fee," &
             " SUM(p.pay_cure_fee) AS pay_cure_fee, SUM(p.pay_inspect_fee) AS pay_inspect_fee, SUM(p.pay_discount) AS pay_discount," &
             " SUM(p.pay_amount) AS pay_amount" & sIncomeFrom() & sVoid(pbShowVoid) & " AND " & sFilter("DATE(IF(" & sNum(iScheduleUse) &
-            " = 1, r.reg_date, p.pay_date))", psDtFilter) & " AND " & sFilter("p.location_id", psLocationId) &
+            " = 1, r.reg_date, p.pay_date))", psDtFilter) & " AND " & sLocation("p.location_id", psLocationId) &
             " GROUP BY s.staff_id, p.pay_void ORDER BY s.staff_id, p.pay_void"
     End Function
 #End Region
@@ -450,7 +457,7 @@ Public Class clsSQL
         Return "FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id JOIN registration r ON r.reg_id = p.reg_id " &
             "JOIN herb h ON h.herb_id = pd.herb_id JOIN staff st ON st.staff_id = r.staff_id " &
             "WHERE " & sPeriod("DATE(r.reg_date)", psFrom, psTo) & " AND " &
-            sFilter("r.location_id", psLocationId) & " AND (" & sFlag(pbShowNotAtSite) & " = 1 OR EXISTS (SELECT 1 FROM stock s WHERE s.herb_id = pd.herb_id AND s.location_id = r.location_id))"
+            sLocation("r.location_id", psLocationId) & " AND (" & sFlag(pbShowNotAtSite) & " = 1 OR EXISTS (SELECT 1 FROM stock s WHERE s.herb_id = pd.herb_id AND s.location_id = r.location_id))"
     End Function
     ''' <summary>
     ''' Each stock row (item at a location). bShowMin: only rows whose stock_qty is below the item's
@@ -460,7 +467,7 @@ Public Class clsSQL
         Return "SELECT h.herb_id, h.herb_name_tc, " & sItemEngName(psItemEngName) & " AS herb_name_en, h.herb_brand, h.herb_type, h.herb_pres_unit_tc, h.herb_pres_unit_en, " &
             "h.herb_min_qty, h.herb_status, s.location_id, l.location_name, s.stock_qty FROM herb h JOIN stock s ON s.herb_id = h.herb_id " &
             "JOIN location l ON l.location_id = s.location_id WHERE " & sFilter("h.herb_brand", sBrand) & " AND " & sFilter("h.herb_type", sType) & " AND (" &
-            sFlag(bShowMin) & " = 0 OR s.stock_qty < h.herb_min_qty) AND " & sFilter("s.location_id", psLocationId) & " AND (" & sFlag(bShowDisable) &
+            sFlag(bShowMin) & " = 0 OR s.stock_qty < h.herb_min_qty) AND " & sLocation("s.location_id", psLocationId) & " AND (" & sFlag(bShowDisable) &
             " = 1 OR h.herb_status = 1) AND " & sFilter("h.herb_id", psItemId) & " ORDER BY h.herb_id, s.location_id"
     End Function
     ''' <summary>
@@ -539,7 +546,7 @@ Public Class clsSQL
     ''' </summary>
     Public Function fetchStkTakeDate(ByVal psLocationId As String, ByVal psStkTakeYear As String) As String
         Return "SELECT doc_id AS stkTake_id, doc_dt AS stkTake_dt, YEAR(doc_dt) AS stkTake_year, location_id FROM stock_doc WHERE doc_type = 'ST' AND " &
-            sFilter("location_id", psLocationId) & " AND " & sFilter("YEAR(doc_dt)", psStkTakeYear) & " ORDER BY doc_dt DESC"
+            sLocation("location_id", psLocationId) & " AND " & sFilter("YEAR(doc_dt)", psStkTakeYear) & " ORDER BY doc_dt DESC"
     End Function
     Public Function fetchLongStkTakeDT(ByVal psStkTakeID As String) As String
         Return "SELECT doc_dt AS stkTake_dt FROM stock_doc WHERE doc_type = 'ST' AND doc_id = " & sQuote(psStkTakeID)
@@ -557,10 +564,10 @@ Public Class clsSQL
             "SUM(x.this_qty) AS this_qty FROM (SELECT dd.herb_id, IF(d.doc_id = " & sQuote(psLastStkTakeID) & ", dd.docDtl_qty, 0) AS last_qty, " &
             "IF(d.doc_type = 'SI', dd.docDtl_qty, 0) AS in_qty, IF(d.doc_type = 'SS', dd.docDtl_qty, 0) AS out_qty, IF(d.doc_type = 'SA', dd.docDtl_qty, 0) AS adj_qty, " &
             "0 AS used_qty, IF(d.doc_id = " & sQuote(psThisStkTakeID) & ", dd.docDtl_qty, 0) AS this_qty FROM stock_doc d JOIN stock_doc_detail dd ON dd.doc_id = d.doc_id " &
-            "WHERE " & sFilter("d.location_id", psLocationId) & " AND (d.doc_type = 'ST' AND d.doc_id IN (" & sQuote(psLastStkTakeID) & ", " & sQuote(psThisStkTakeID) & ") OR " &
+            "WHERE " & sLocation("d.location_id", psLocationId) & " AND (d.doc_type = 'ST' AND d.doc_id IN (" & sQuote(psLastStkTakeID) & ", " & sQuote(psThisStkTakeID) & ") OR " &
             "d.doc_type IN ('SI', 'SS', 'SA') AND d.doc_dt > " & sQuote(psLastStkTakeDT) & " AND d.doc_dt <= " & sQuote(psThisStkTakeDT) & ") UNION ALL SELECT pd.herb_id, 0, 0, 0, 0, pd.presDtl_qty * p.pres_day, 0 " &
             "FROM prescription_detail pd JOIN prescription p ON p.pres_id = pd.pres_id JOIN registration r ON r.reg_id = p.reg_id WHERE " &
-            sFilter("r.location_id", psLocationId) & " AND r.reg_date > " & sQuote(psLastStkTakeDT) & " AND r.reg_date <= " & sQuote(psThisStkTakeDT) & ") x GROUP BY x.herb_id) t " &
+            sLocation("r.location_id", psLocationId) & " AND r.reg_date > " & sQuote(psLastStkTakeDT) & " AND r.reg_date <= " & sQuote(psThisStkTakeDT) & ") x GROUP BY x.herb_id) t " &
             "JOIN herb h ON h.herb_id = t.item_id WHERE " & sFilter("h.herb_id", psItemId) & " ORDER BY h.herb_id"
     End Function
     ''' <summary>
@@ -606,7 +613,7 @@ Public Class clsSQL
         Return "SELECT v.voucher_id, v.voucher_amt, r.reg_id, r.reg_no, r.reg_date, r.pat_id, r.staff_id, IFNULL(st.staff_name_tc, '') AS staff_name_tc, " &
             "IFNULL(st.staff_name_en, '') AS staff_name_en, r.location_id, IFNULL(l.location_name, '') AS location_name FROM voucher v JOIN registration r ON r.reg_id = v.reg_id " &
             "LEFT JOIN staff st ON st.staff_id = r.staff_id LEFT JOIN location l ON l.location_id = r.location_id WHERE " & sPeriod("DATE(r.reg_date)", psFrom, psTo) & " AND " & sFilter("r.staff_id", sStaffID) & " AND " &
-            sFilter("r.pat_id", psPatID) & " AND " & sFilter("r.location_id", psLocationId) & " ORDER BY r.reg_date, v.voucher_id"
+            sFilter("r.pat_id", psPatID) & " AND " & sLocation("r.location_id", psLocationId) & " ORDER BY r.reg_date, v.voucher_id"
     End Function
     ''' <summary>
     ''' The patient packages bought in the month (patpack_dt) named psType, at psLocationId, of
@@ -614,7 +621,7 @@ Public Class clsSQL
     ''' packages (pack_count) and the sums of patpack_amt, patpack_times and patpack_used.
     ''' </summary>
     Public Function fetchPackage(ByVal psYear As String, ByVal psMonth As String, ByVal psType As String, ByVal pbMode As Boolean, ByVal psLocationId As String, ByVal psPat_id As String) As String
-        Dim sWhere As String = " FROM patient_package pp LEFT JOIN location l ON l.location_id = pp.location_id WHERE " & sMonth("pp.patpack_dt", psYear, psMonth) & " AND " & sFilter("pp.patpack_pack_name", psType) & " AND " & sFilter("pp.location_id", psLocationId) & " AND " & sFilter("pp.pat_id", psPat_id)
+        Dim sWhere As String = " FROM patient_package pp LEFT JOIN location l ON l.location_id = pp.location_id WHERE " & sMonth("pp.patpack_dt", psYear, psMonth) & " AND " & sFilter("pp.patpack_pack_name", psType) & " AND " & sLocation("pp.location_id", psLocationId) & " AND " & sFilter("pp.pat_id", psPat_id)
         If pbMode Then Return "SELECT pp.*, pp.patpack_times - pp.patpack_used AS patpack_left, IFNULL(l.location_name, '') AS location_name" & sWhere & " ORDER BY pp.patpack_dt, pp.patpack_id"
         Return "SELECT pp.patpack_pack_name, COUNT(*) AS pack_count, SUM(pp.patpack_amt) AS patpack_amt, SUM(pp.patpack_times) AS patpack_times, " &
             "SUM(pp.patpack_used) AS patpack_used" & sWhere & " GROUP BY pp.patpack_pack_name ORDER BY pp.patpack_pack_name"

@@ -12,7 +12,8 @@ Public Class IncomeTests
     <Fact>
     Public Sub DailyIncomeListsPaymentsAndMethodTotals()
         Assert.Equal("PAYC1 陳大文,PAYC2 MARY LEE", Rows(report.readDialyIncomeDetail("", "2026-09-01", "tcma", ""), "pay_id", "pat_chi_name"))
-        Assert.Equal("八達通 0 200.00 ,現金 0 150.00 陳大文,現金 1 100.00 陳大文",
+        Assert.Equal("PAYC1,PAYC2", Rows(report.readDialyIncomeDetail("", "2026-09-01", "tcma", "0")))
+        Assert.Equal("八達通 0 200.00 MARY LEE,現金 0 150.00 陳大文,現金 1 100.00 陳大文",
                      Rows(report.readPayMethodSummary("", "", True, "2026-09-01", "tcma"), "pay_method", "pay_void", "pay_amount", "pat_names"))
     End Sub
 

@@ -45,7 +45,7 @@ Public Class PrescriptionTests
         Assert.Equal("DB1-2", New ZXing.BarcodeReader().Decode(bmp).Text)
         Dim lst = rpt.decryptPatName(rpt.fetchDispList("RB1", "2"), "tcma").DataTable
         Assert.Equal({"RB1-01", "陳大文"}, {lst.Rows(0)("pres_id"), lst.Rows(0)("pat_chi_name")})
-        Assert.Equal(2, rpt.fetchDispList("RB1", "").DataTable.Rows.Count)
+        Assert.Equal("DB0 1,DB1 1,DB1 2", DataText.Rows(rpt.fetchDispList("RB1", "").DataTable, "disp_id", "disp_no"))
         Dim dtl = rpt.fetchDispDetail("DB1", "1").DataTable
         Assert.Equal({3D, 6D}, {CDec(dtl.Rows.Count), CDec(dtl.Rows(0)("presDtl_total_qty"))})
     End Sub
