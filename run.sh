@@ -12,6 +12,7 @@ if [ "$1" = example ]; then
   mono example/bin/Debug/net48/Example.exe
 else
   # The runner is the executable here, so it runs from beside the tests, as Report_Image is found there.
+  # One test at a time: libgdiplus can crash when two barcodes draw their text at once.
   cp -n ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/* tests/bin/Debug/net48/
-  mono tests/bin/Debug/net48/xunit.console.exe tests/bin/Debug/net48/DLLReport.Tests.dll
+  mono tests/bin/Debug/net48/xunit.console.exe tests/bin/Debug/net48/DLLReport.Tests.dll -parallel none
 fi
