@@ -162,10 +162,11 @@ Public Class clsReport
         Try
             Dim ms As MemoryStream = New System.IO.MemoryStream
             Dim sPath As String = Application.StartupPath
-            Dim image1 As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
-            Dim img As Bitmap = image1
-            img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
-            Return ms.ToArray
+            Using image1 As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
+                Dim img As Bitmap = image1
+                img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+                Return ms.ToArray
+            End Using
 
         Catch ex As Exception
             Return Nothing
@@ -805,7 +806,8 @@ Public Class clsReport
     '-----------------------Pat Report-------------------------------------------------------
     Public Function readPatData(Optional ByVal psPatID As String = "", Optional ByVal psEncryptKey As String = "tcma", Optional ByVal psFilter As String = "") As DataView
         Try
-            Dim clsDB_Pat As New clsDB(clsSQL.patInfo_getPatData("", False))
+            Dim clsDB_Pat As New clsDB(clsSQL.patInfo_getPatData(psPatID, False))
+            decryptPatName(clsDB_Pat, psEncryptKey).DataView.RowFilter = psFilter
             Return clsDB_Pat.DataView
         Catch ex As Exception
             Return Nothing
@@ -1438,9 +1440,9 @@ Public Class clsReport
                 ' Preview takes the registration code from dtItemList; printed rows take
                 ' herb_regcode from the detail row itself.
                 If isPreview = True Then
-                    drPresDtl("o_herb_regcode") = SHERB_REGCODE
+                    drPresDtl(sDesc & "_herb_regcode") = SHERB_REGCODE
                 Else
-                    drPresDtl("o_herb_regcode") = dr("herb_regcode").ToString
+                    drPresDtl(sDesc & "_herb_regcode") = dr("herb_regcode").ToString
                 End If
 
                 ' A combo item is flagged by "True", "1" or "單" in presDtl_combo. Its name prints

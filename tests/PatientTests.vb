@@ -63,6 +63,8 @@ Public Class PatientTests
         Assert.NotEqual("張小明", info("pat_chi_name"))
         Assert.Equal(0, report.fetchPatInfo("PA2", "RA1", "tcma", 0).DataView.Count)
         Assert.Equal("", report.fetchAllergy("PA2"))
+        Assert.Equal("PA1 張小明", DataText.Rows(report.readPatData("PA1").ToTable(), "pat_id", "pat_chi_name"))
+        Assert.Equal("PA2", DataText.Rows(report.readPatData("", "tcma", "pat_eng_name = 'AMY HO'").ToTable(), "pat_id"))
         Dim sql As New DLL_SQL.clsSQL
         Assert.Equal(0, New clsDB(sql.patInfo_getPatData("PA2", True)).DataTable.Rows.Count)
         Assert.Equal(1, New clsDB(sql.patInfo_getPatData("PA1", True)).DataTable.Rows.Count)

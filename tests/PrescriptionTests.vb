@@ -11,7 +11,7 @@ Public Class PrescriptionTests
     ' The report's pdetail rows, as fillPresDetails writes them, cells joined by "|".
     Private Function Details(piOrder As Integer, lang As Integer, printDetail As Integer, showCombo As Integer, unit As Integer, method As Integer) As String()
         Dim ds As New DataSet, t As DataTable = ds.Tables.Add("pdetail")
-        For Each c In "o_herb_regcode pres_id item_order o_item_no o_item_marker o_item_name o_item_qty o_item_unit o_item_method e_item_no e_item_marker e_item_name e_item_qty e_item_unit e_item_method".Split(" "c)
+        For Each c In "o_herb_regcode pres_id item_order o_item_no o_item_marker o_item_name o_item_qty o_item_unit o_item_method e_item_no e_item_marker e_item_name e_item_qty e_item_unit e_item_method e_herb_regcode".Split(" "c)
             t.Columns.Add(c)
         Next
         rpt.fillPresDetails(ds, rpt.fetchPresDetail("RB1-01", piOrder).DataTable, gs, items, 0, lang, printDetail, showCombo, unit, method)
@@ -34,9 +34,8 @@ Public Class PrescriptionTests
         Assert.Equal("可重配至2026/09/10, 共3劑", r("pres_remark"))
         Assert.Equal("C1: HK-9; H1: HK-1; ", r("pres_regCode"))
         Assert.Equal("C1: 熟地黃(1.2 克)，當歸 (0.8 克)" & vbCrLf & vbCrLf, r("pres_herb"))
-        ' Two items a row; the last odd one still gets its row. o_herb_regcode (first cell) is left out.
-        Assert.Equal({"1|1|H2||當歸|6.0|克||C1|*|六味地黃丸|50.0|克|", "1|2|H1||熟地黃|9.0|克|先煎||||||"},
-                     Details(0, 0, 1, 1, 2, 1).Select(Function(s) s.Substring(s.IndexOf("|") + 1)))
+        ' Two items a row, each with its own registration code; the last odd one still gets its row.
+        Assert.Equal({"|1|1|H2||當歸|6.0|克||C1|*|六味地黃丸|50.0|克||HK-9", "HK-1|1|2|H1||熟地黃|9.0|克|先煎|||||||"}, Details(0, 0, 1, 1, 2, 1))
     End Sub
 
     <Fact>
@@ -83,7 +82,7 @@ Public Class PrescriptionTests
 
     <Fact>
     Public Sub EnglishOneItemARowInCodeOrderWithoutComboName()
-        Assert.Equal({"HK-9|1|0|C1|||16.7|qian|||||||", "HK-1|1|1|H1||Radix Rehmanniae Praeparata|3.0|qian|Decoct First||||||", "|1|2|H2||Radix Angelicae Sinensis|2.0|qian|||||||"},
+        Assert.Equal({"HK-9|1|0|C1|||16.7|qian||||||||", "HK-1|1|1|H1||Radix Rehmanniae Praeparata|3.0|qian|Decoct First|||||||", "|1|2|H2||Radix Angelicae Sinensis|2.0|qian||||||||"},
                      Details(1, 2, 0, 0, 3, 1))
     End Sub
 
