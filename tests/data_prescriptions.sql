@@ -1,5 +1,5 @@
 SET NAMES utf8mb4;
--- Prescription, dispensing, receipt and case-note rows (issue 5), all in 2026-08.
+-- Prescription, dispensing, receipt and case-note rows, all in 2026-08.
 INSERT INTO registration VALUES ('RB1', 'C0801', 'P1', 'S1', 'L1', '2026-08-10 10:00', '咳嗽');
 INSERT INTO pres_method VALUES (501, '先煎', 'Decoct First');
 INSERT INTO prescription VALUES ('RB1-01', 'RB1', 3, 2, 1.5, '包', '飯後服', 1, '0', '', 1, '2026-09-10', 3),

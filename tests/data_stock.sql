@@ -1,5 +1,5 @@
 SET NAMES utf8mb4;
--- Rows of the stock area (issue 7).
+-- Rows of the stock area.
 INSERT INTO herb (herb_id, herb_name_tc, herb_name_en_lt, herb_name_en_py, herb_brand, herb_type, herb_min_qty, herb_cost, herb_status) VALUES
   ('HD1', '甘草', 'Radix Glycyrrhizae', 'Gan Cao', 'BrandD', '單味', 50, 0.2, 1), ('HD2', '黃芪', 'Radix Astragali', 'Huang Qi', 'BrandD', '粉劑', 10, 0.5, 1),
   ('HD3', '停藥', 'Old D', 'Ting Yao', 'BrandD', '單味', 0, 0, 0);
