@@ -161,7 +161,6 @@ Public Class clsReport
     Public Function readLogoImage() As Byte()
         Try
             Dim ms As MemoryStream = New System.IO.MemoryStream
-            Dim sPath As String = Application.StartupPath
             Using image1 As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
                 Dim img As Bitmap = image1
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -252,7 +251,6 @@ Public Class clsReport
             sSQL = clsSQL.report_fetchAllergy(psPatID)
 
             Dim clsDB As New clsDB(sSQL)
-            Dim dv As DataView
 
             Dim sResult As String
             sResult = ""
@@ -287,7 +285,6 @@ Public Class clsReport
             sSQL = clsSQL.report_fetchAcupoint(psRegID)
 
             Dim clsDB As New clsDB(sSQL)
-            Dim dv As DataView
 
             Dim sResult As String
             sResult = ""
@@ -364,13 +361,9 @@ Public Class clsReport
     End Function
     Public Function fetchAcupointHist(ByVal psRegID) As String
         Try
-            Dim sSQL As String
-
             Dim clsDB As New clsDB(clsSQL.fetchMassage(psRegID))
-            Dim dv As DataView
             Dim sResult As String
             sResult = ""
-            Dim iRecordIndex As Integer = 0
 
             If clsDB.DataTable.Rows.Count > 0 Then
 
@@ -395,12 +388,10 @@ Public Class clsReport
     ''' </summary>
     Public Function fetchAcupointENHist(ByVal psRegID) As String
         Try
-            Dim sSQL As String
             Dim clsDB As New clsDB(clsSQL.report_fetchAcupoint(psRegID))
             Dim clsDBRemark As New clsDB(clsSQL.report_fetchAcupointRemark(psRegID))
             Dim sResult As String
             sResult = ""
-            Dim iRecordIndex As Integer = 0
 
             With clsDBRemark.DataView
                 Dim sFilter As String
@@ -454,10 +445,7 @@ Public Class clsReport
             sSQL = clsSQL.report_fetchAcupoint(psRegID)
 
             Dim clsDB As New clsDB(sSQL)
-            Dim dv As DataView
 
-            Dim sResult As String
-            sResult = ""
             With clsDB.DataView
                 If .Count > 0 Then
                     Return .Item(0)("acup_remark").ToString
@@ -1091,7 +1079,6 @@ Public Class clsReport
     Public Function dblPresComboRatio(ByVal psPresUnit As String,
                                       ByVal psHerbComboUnit As String, ByVal pdblPresAmt As Double, ByVal pdblPresRatio As Double,
                                       ByVal pComboAmt As Double) As Double
-        Dim dblAmt As Double = 0
         Try
             ' Matching units skip both the conversion and the one-decimal rounding; only the final
             ' ratio is rounded to two decimals.
@@ -1187,13 +1174,8 @@ Public Class clsReport
     Public Function fetchAgeSetting(ByVal psAge As String, ByVal piSelectedLang As Integer) As String
         Dim sAgeGrpDesc As String = ""
 
-        Dim dt As DataTable
-
         '------------------------ Read Age Grp from system settings ------------------------
         Dim clsDB As New clsDB(clsSQL.fetchAgeSetting)
-        dt = clsDB.DataTable
-
-        Dim dtGS As DataTable = New clsDB("SELECT * FROM general_setting").DataTable
 
         If psAge = 0 Then Return ""
         '====================================================================================
@@ -1367,7 +1349,6 @@ Public Class clsReport
                 Dim sPNameCol As String = ""
                 Dim sPUnitCol As String = ""
                 Dim sMethodCol As String = ""
-                Dim iDefLang_sc As Integer = dtGS.Select("genSet_name = 'default_language' AND genSet_val = 'sc'").Length
                 Dim aConvertedUnit() As String = Nothing
                 Dim sDesc As String = ""
                 Dim bLastRow As Boolean = False
@@ -1771,8 +1752,6 @@ Public Class clsReport
     ''' </summary>
     Private Function packUnitLangTrans(ByVal psPackUnit As String, Optional ByVal piPrintLang As Integer = -1) As String
         packUnitLangTrans = psPackUnit
-
-        Dim dtGS As DataTable = New clsDB("SELECT * FROM general_setting").DataTable
 
         Select Case psPackUnit
             Case "Bowl(s)", "碗"
