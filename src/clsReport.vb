@@ -161,9 +161,8 @@ Public Class clsReport
     Public Function readLogoImage() As Byte()
         Try
             Dim ms As MemoryStream = New System.IO.MemoryStream
-            Using image1 As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
-                Dim img As Bitmap = image1
-                img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Using logo As Image = Bitmap.FromFile(Path.Combine(Application.StartupPath, "Report_Image", "logo.jpg"))
+                logo.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                 Return ms.ToArray
             End Using
 
@@ -218,9 +217,7 @@ Public Class clsReport
             BarCode.ShowFooter = True
             BarCode.BarCodeHeight = 300
             BarCode.AutoSize = False
-            Dim m As Image = BarCode.getimage()
-            Dim img As Bitmap = m
-            img.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+            BarCode.getimage().Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
             Return ms.ToArray
 
         Catch ex As Exception
@@ -589,9 +586,7 @@ Public Class clsReport
             BarCode.ShowFooter = True
             BarCode.BarCodeHeight = 100
             BarCode.AutoSize = True
-            Dim m As Image = BarCode.getimage()
-            Dim img As Bitmap = m
-            img.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+            BarCode.getimage().Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
             Return ms.ToArray
 
         Catch ex As Exception
@@ -888,8 +883,8 @@ Public Class clsReport
             Dim bShowMethod As Boolean = False
             Dim bShowPos As Boolean = False
 
-            If psMethod.ToString.Trim <> "" Then bShowMethod = True
-            If psPos.ToString.Trim <> "" Then bShowPos = True
+            If psMethod.Trim <> "" Then bShowMethod = True
+            If psPos.Trim <> "" Then bShowPos = True
 
             If bShowMethod = False And bShowPos = False Then
                 Return ""
@@ -930,13 +925,13 @@ Public Class clsReport
             sResult += "("
 
 
-            If psMethod.ToString.Trim = "" Then
+            If psMethod.Trim = "" Then
                 bShowMethod = False
             Else
                 bShowMethod = True
                 sResult += getMethodName("ENG", psMethod)
             End If
-            If psPos.ToString.Trim = "" Then
+            If psPos.Trim = "" Then
                 bShowPos = False
             Else
                 bShowPos = True
@@ -947,7 +942,7 @@ Public Class clsReport
             End If
             sResult += ")"
             sResult_array = sResult.Split(",")
-            If sResult_array(0).ToString.Trim.Replace("(", "") = "" And sResult_array(0).ToString.Trim.Replace(")", "") = "" Then
+            If sResult_array(0).Trim.Replace("(", "") = "" And sResult_array(0).Trim.Replace(")", "") = "" Then
                 Return ""
             End If
             Return sResult
@@ -961,11 +956,9 @@ Public Class clsReport
     ''' blank.
     ''' </summary>
     Public Function dvType(ByVal psDate) As DataView
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.report_fetchPackageName(psDate))
+        Dim clsDB As New clsDB(clsSQL.report_fetchPackageName(psDate))
         Dim dr As DataRow = clsDB.DataTable.NewRow
         With clsDB.DataTable
-            dr = .NewRow
             Select Case msLang
                 Case "tc"
                     dr("patpack_pack_name") = "全部"
@@ -982,11 +975,9 @@ Public Class clsReport
     ''' Row 0 is an "all" entry with location_id "0"; its status is 啟用 in every language.
     ''' </summary>
     Public Function dvLocation() As DataView
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.fetchLocation())
+        Dim clsDB As New clsDB(clsSQL.fetchLocation())
         Dim dr As DataRow = clsDB.DataTable.NewRow
         With clsDB.DataTable
-            dr = .NewRow
             dr("location_id") = "0"
             Select Case msLang
                 Case "tc"
@@ -1011,11 +1002,9 @@ Public Class clsReport
     ''' Row 0 is an "all" entry with empty staff_id and cmp code and names in all three languages.
     ''' </summary>
     Public Function dvCMP() As DataView
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.fetchCMP(False, ""))
+        Dim clsDB As New clsDB(clsSQL.fetchCMP(False, ""))
         Dim dr As DataRow = clsDB.DataTable.NewRow
         With clsDB.DataTable
-            dr = .NewRow
             dr("staff_id") = ""
             dr("staff_name_tc") = "全部"
             dr("staff_name_sc") = "全部"
@@ -1029,11 +1018,9 @@ Public Class clsReport
     ''' Row 0 is an "all" entry with payGrp_id 0.
     ''' </summary>
     Public Function dvPayGrp() As DataView
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.patInfo_getPayGrp())
+        Dim clsDB As New clsDB(clsSQL.patInfo_getPayGrp())
         Dim dr As DataRow = clsDB.DataTable.NewRow
         With clsDB.DataTable
-            dr = .NewRow
             dr("payGrp_id") = 0
             dr("payGrp_item_name") = "全部"
             .Rows.InsertAt(dr, 0)
@@ -1041,17 +1028,13 @@ Public Class clsReport
         Return clsDB.DataView
     End Function
     Public Sub dvStkTakeDate(ByRef pdvStkTakeDate As DataView, ByVal psLocationId As String, Optional ByVal psStkTakeYear As String = "")
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.fetchStkTakeDate(psLocationId, psStkTakeYear))
+        Dim clsDB As New clsDB(clsSQL.fetchStkTakeDate(psLocationId, psStkTakeYear))
         pdvStkTakeDate = clsDB.DataView
     End Sub
     Public Function dvStkTakeYear(ByVal psLocationId As String) As DataView
-        Dim dv As DataView
-        Dim clsDB As New clsDB
-        clsDB = New clsDB(clsSQL.fetchStkTakeDate(psLocationId, ""))
-        dv = clsDB.DataView
+        Dim clsDB As New clsDB(clsSQL.fetchStkTakeDate(psLocationId, ""))
 
-        Return dv
+        Return clsDB.DataView
     End Function
     ''' <summary>
     ''' Formats the first row's stock-take time as yyyy/MM/dd HH:mm:ss (24-hour). No row, or a value
@@ -1415,7 +1398,7 @@ Public Class clsReport
                 ' Only the last two characters of pres_id are kept, as a number; an id ending in
                 ' "07" gives 7. Ids shorter than two characters or ending in non-digits throw.
                 drPresDtl("pres_id") = CInt(dr("pres_id").ToString.Substring(dr("pres_id").ToString.Length - 2, 2))
-                drPresDtl("item_order") = CInt(dt_pd.Rows.IndexOf(dr))
+                drPresDtl("item_order") = dt_pd.Rows.IndexOf(dr)
                 drPresDtl(sDesc & "_item_no") = dr("herb_id")
 
                 ' Preview takes the registration code from dtItemList; printed rows take
