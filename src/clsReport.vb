@@ -1393,8 +1393,8 @@ Public Class clsReport
                     Case Else
                         aConvertedUnit = New String() {dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_pres_unit_tc"), dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_pres_unit_sc"), dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_pres_unit_en"), dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_pres_unit_en")}
                 End Select
-                Dim SHERB_REGCODE As String = ""
-                If dtItemList.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then SHERB_REGCODE = dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_regcode").ToString
+                Dim sHerbRegCode As String = ""
+                If dtItemList.Select("herb_id = '" & dr("herb_id") & "'").Length > 0 Then sHerbRegCode = dtItemList.Select("herb_id = '" & dr("herb_id") & "'")(0)("herb_regcode").ToString
                 ' Only the last two characters of pres_id are kept, as a number; an id ending in
                 ' "07" gives 7. Ids shorter than two characters or ending in non-digits throw.
                 drPresDtl("pres_id") = CInt(dr("pres_id").ToString.Substring(dr("pres_id").ToString.Length - 2, 2))
@@ -1404,7 +1404,7 @@ Public Class clsReport
                 ' Preview takes the registration code from dtItemList; printed rows take
                 ' herb_regcode from the detail row itself.
                 If isPreview = True Then
-                    drPresDtl(sDesc & "_herb_regcode") = SHERB_REGCODE
+                    drPresDtl(sDesc & "_herb_regcode") = sHerbRegCode
                 Else
                     drPresDtl(sDesc & "_herb_regcode") = dr("herb_regcode").ToString
                 End If
@@ -1488,23 +1488,23 @@ Public Class clsReport
     ''' name(amt unit)，name (amt unit)" followed by a blank line.
     ''' </summary>
     Public Sub fillComboDetails(ByVal drPresList As DataRow, ByVal dtPresDetail As DataTable, ByVal dtGS As DataTable, ByVal dtItemList As DataTable, ByVal msItemEngName As String, ByVal gsSelectedLang As Integer)
-        Dim sPName() As String = New String() {"tc", "sc", "en", "en"}
+        Dim sLangSuffix() As String = New String() {"tc", "sc", "en", "en"}
         Dim alPres As ArrayList = New ArrayList
 
         For Each dr As DataRow In dtPresDetail.Rows
-            Dim drCombo As clsDB = fetchPresComboDetail(dr("herb_id"), msItemEngName, gsSelectedLang)
+            Dim clsDBCombo As clsDB = fetchPresComboDetail(dr("herb_id"), msItemEngName, gsSelectedLang)
             ' Format rounds to one decimal before the value is used, so 2.46 enters the
             ' calculation as 2.5.
             Dim dblPresAmt As Double = Format(CDbl(dr("presDtl_qty")), "0.0")
             Dim dblPresRatio As Double = Format(CDbl(dr("presDtl_ratio")), "0.0")
-            Dim sPresUnit As String = dr("presDtl_unit_" & sPName(gsSelectedLang)).ToString.Trim
+            Dim sPresUnit As String = dr("presDtl_unit_" & sLangSuffix(gsSelectedLang)).ToString.Trim
             Dim strPres As String = ""
 
-            For Each drC As DataRow In drCombo.DataTable.Rows
+            For Each drC As DataRow In clsDBCombo.DataTable.Rows
                 Dim sHerbName As String = ""
                 Dim sHerbUnit As String = ""
                 Dim sComboUnit As String = ""
-                Dim dhHerbAmt As Double = 0
+                Dim dblHerbAmt As Double = 0
                 Dim dblComboAmt As Double = 0
 
                 Select Case gsSelectedLang
@@ -1524,7 +1524,7 @@ Public Class clsReport
                         sComboUnit = drC("herbComboDtl_combo_unit")
                 End Select
 
-                dhHerbAmt = Format(CDbl(drC("herbComboDtl_herb_amt")), "0.0")
+                dblHerbAmt = Format(CDbl(drC("herbComboDtl_herb_amt")), "0.0")
                 dblComboAmt = Format(CDbl(drC("herbComboDtl_combo_amt")), "0.0")
 
                 ' Example: 10 g(Conc.) prescribed with ratio 5, combo in g with amount 25.0: 10 ×
@@ -1533,12 +1533,12 @@ Public Class clsReport
                 ' The first component carries the herb_id prefix, the last ends the block with two
                 ' line breaks, others end with a full-width comma. A combo with one component
                 ' takes the first branch and ends with the comma.
-                If drCombo.DataTable.Rows.IndexOf(drC) = 0 Then
-                    strPres += dr("herb_id").ToString & ": " & sHerbName & "(" & Format((dhHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")，"
-                ElseIf drCombo.DataTable.Rows.IndexOf(drC) = drCombo.DataView.Count - 1 Then
-                    strPres += sHerbName & " (" & Format((dhHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")" & vbCrLf & vbCrLf
+                If clsDBCombo.DataTable.Rows.IndexOf(drC) = 0 Then
+                    strPres += dr("herb_id").ToString & ": " & sHerbName & "(" & Format((dblHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")，"
+                ElseIf clsDBCombo.DataTable.Rows.IndexOf(drC) = clsDBCombo.DataView.Count - 1 Then
+                    strPres += sHerbName & " (" & Format((dblHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")" & vbCrLf & vbCrLf
                 Else
-                    strPres += sHerbName & " (" & Format((dhHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")，"
+                    strPres += sHerbName & " (" & Format((dblHerbAmt * dblRatio), "0.0") & " " & sHerbUnit & ")，"
                 End If
             Next
             If strPres <> "" Then
@@ -1786,49 +1786,49 @@ Public Class clsReport
     ''' pass through; anything else gives 0.
     ''' </summary>
     Public Function getSelectedLang(ByVal dtGS As DataTable, ByVal piGuard As Integer, ByVal psSelectedLang As Integer) As Integer
-        Dim pi As Integer = 0
+        Dim iPrintLang As Integer = 0
         If piGuard = 1 AndAlso dtGS.Select("genSet_name = 'default_language' AND genSet_val = 'sc'").Length = 0 Then
             Select Case psSelectedLang
                 Case 0
-                    pi = 0
+                    iPrintLang = 0
                 Case 1
-                    pi = 2
+                    iPrintLang = 2
                 Case 2
-                    pi = 3
+                    iPrintLang = 3
                 Case Else
-                    pi = 0
+                    iPrintLang = 0
             End Select
         ElseIf piGuard = 1 AndAlso dtGS.Select("genSet_name = 'default_language' AND genSet_val = 'sc'").Length = 1 Then
 
             Select Case psSelectedLang
                 Case 0
-                    pi = 0
+                    iPrintLang = 0
                 Case 1
-                    pi = 1
+                    iPrintLang = 1
                 Case 2
-                    pi = 2
+                    iPrintLang = 2
                 Case 3
-                    pi = 3
+                    iPrintLang = 3
                 Case Else
-                    pi = 0
+                    iPrintLang = 0
             End Select
 
         Else
             Select Case psSelectedLang
                 Case 0
-                    pi = 0
+                    iPrintLang = 0
                 Case 1
-                    pi = 1
+                    iPrintLang = 1
                 Case 2
-                    pi = 2
+                    iPrintLang = 2
                 Case 3
-                    pi = 3
+                    iPrintLang = 3
                 Case Else
-                    pi = 0
+                    iPrintLang = 0
             End Select
 
         End If
-        Return pi
+        Return iPrintLang
     End Function
 
 End Class
